@@ -94,7 +94,7 @@ Public Module ModPerformanceMetrics
                 Active(originalKey) = handle
                 ' Only ended handles are trimmed, and only the count above 100. Live sessions stay
                 ' registered until End removes them.
-                For Each obsolete As String In Active.Where(Function(pair) pair.Value.Ended).Take(Math.Max(0, Active.Values.Count(Function(value) value.Ended) - RetainedSessions)).Select(Function(pair) pair.Key).ToArray
+                For Each obsolete As String In Active.Where(Function(pair) pair.Value.Ended).Take(Math.Max(0, Active.Values.Where(Function(value) value.Ended).Count - RetainedSessions)).Select(Function(pair) pair.Key).ToArray
                     Active.Remove(obsolete)
                 Next
                 If handle.Ended Then If ownsTrackedProcess Then tracked.Dispose()

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Threading = System.Threading
 Imports System.Text
 Imports System.Windows
 Imports System.Windows.Media
@@ -125,7 +126,7 @@ Public Module ModSchematicTexturedPreview
             Next
         Next
         result.SampledSolidBlocks = previewBlocks.Count
-        resolver = New SchematicModelResolver(resources)
+        resolver = New SchematicModelResolver(AddressOf resources.ReadResource)
         Dim modeledBlocks As New Dictionary(Of BlockKey, PreviewBlock)
         Dim modelFaceCount As Long
         '解析器按坐标种子选择变体，因此固定处理顺序，确保同一资源集重绘结果一致
@@ -410,8 +411,8 @@ Public Module ModSchematicTexturedPreview
         Dim result As New SchematicBakedModel()
         For Each face In faces
             result.Faces.Add(New SchematicModelFace() With {
-                .Vertices = face, .UV = {New Windows.Point(0, 1), New Windows.Point(1, 1), New Windows.Point(1, 0),
-                                         New Windows.Point(0, 0)}, .Shade = True})
+                .Vertices = face, .UV = {New Point(0, 1), New Point(1, 1), New Point(1, 0),
+                                         New Point(0, 0)}, .Shade = True})
         Next
         Return result
     End Function

@@ -10,6 +10,13 @@ Imports Newtonsoft.Json.Linq
 
 Public Module ModSnapshots
 
+    <Flags>
+    Public Enum SnapshotCategories
+        Saves = 1
+        Mods = 2
+        Configs = 4
+    End Enum
+
     Public Class SnapshotManifest
         Inherits SnapshotInfo
         Public Property FormatVersion As Integer = 1
@@ -53,7 +60,7 @@ Public Module ModSnapshots
         Dim storage = SnapshotStoragePath(root)
         Dim result As New List(Of SnapshotInfo)
         If Not Directory.Exists(storage) Then Return result
-        For Each dir In Directory.GetDirectories(storage)
+        For Each dir As String In Directory.GetDirectories(storage)
             Dim id = Path.GetFileName(dir)
             ' Folders such as "pending-" and "restore-" fail the pattern and are not listed.
             If Not IdPattern.IsMatch(id) Then Continue For
@@ -103,7 +110,7 @@ Public Module ModSnapshots
             Dim payload = SafeChild(SafeChild(storage, id), "payload")
             Dim status = "preparing"
             Try
-                For Each dir In manifest.Directories
+                For Each dir As String In manifest.Directories
                     If Selected(dir, categories) Then Directory.CreateDirectory(SafeChild(staged, dir))
                 Next
                 For Each item In manifest.Files
@@ -192,7 +199,7 @@ Public Module ModSnapshots
             If free.IsReady AndAlso free.AvailableFreeSpace < manifest.TotalBytes + 16 * 1024 * 1024 Then Throw New IOException("磁盘剩余空间不足，无法完整备份。原操作已停止。")
             Dim payload = SafeChild(pending, "payload")
             Directory.CreateDirectory(payload)
-            For Each dir In manifest.Directories
+            For Each dir As String In manifest.Directories
                 Directory.CreateDirectory(SafeChild(payload, dir))
             Next
             For Each item In manifest.Files
@@ -240,7 +247,7 @@ Public Module ModSnapshots
         CheckGuard(guard)
         Dim full = SafeChild(root, relative)
         manifest.Directories.Add(relative)
-        For Each dir In Directory.GetDirectories(full)
+        For Each dir As String In Directory.GetDirectories(full)
             ' Relative paths always use "/"; SafeChild converts them to the platform separator.
             ScanDirectory(root, relative & "/" & Path.GetFileName(dir), manifest, guard)
         Next
@@ -277,7 +284,7 @@ Public Module ModSnapshots
         ' Directories and files share one set, so a path cannot be listed twice or as both a file
         ' and a directory.
         Dim paths As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        For Each dir In manifest.Directories
+        For Each dir As String In manifest.Directories
             If Not IsDirectoryRelative(dir) OrElse Not paths.Add(dir) Then Throw New InvalidDataException("快照目录清单无效。")
             ' SafeChild is called only for its validation, which throws on a bad path; the result
             ' is discarded.
@@ -295,7 +302,7 @@ Public Module ModSnapshots
             If parent >= 0 AndAlso Not directories.Contains(item.RelativePath.Substring(0, parent)) Then Throw New InvalidDataException("快照缺少父目录。")
             total += item.Length
         Next
-        For Each dir In manifest.Directories
+        For Each dir As String In manifest.Directories
             Dim parent = dir.LastIndexOf("/"c)
             If parent >= 0 AndAlso Not directories.Contains(dir.Substring(0, parent)) Then Throw New InvalidDataException("快照缺少父目录。")
         Next
@@ -307,7 +314,7 @@ Public Module ModSnapshots
     Private Sub VerifyPayload(root As String, manifest As SnapshotManifest, guard As Func(Of Boolean))
         Dim payload = SafeChild(SafeChild(SnapshotStoragePath(root), manifest.Id), "payload")
         If Not Directory.Exists(payload) Then Throw New InvalidDataException("快照数据目录缺失。")
-        For Each dir In manifest.Directories
+        For Each dir As String In manifest.Directories
             If Not Directory.Exists(SafeChild(payload, dir)) Then Throw New InvalidDataException("快照目录缺失：" & dir)
         Next
         For Each item In manifest.Files

@@ -126,7 +126,7 @@ Public Class PageInstanceGallery
                 AddTile(entry)
             Next
 
-            Dim failedCount = result.Thumbnails.Count(Function(item) item.Failed)
+            Dim failedCount = result.Thumbnails.Where(Function(item) item.Failed).Count
             LabStatus.Text = $"共 {TotalCount} 张截图 · 按文件时间从新到旧排列" & If(failedCount > 0, $" · 本页 {failedCount} 张暂时无法预览", "")
             If Not String.IsNullOrEmpty(result.Page.Warning) Then
                 LabWarning.Text = result.Page.Warning

@@ -187,7 +187,7 @@ Public Class PageInstancePerformance
     Private Sub AddMetric(label As String, before As String, after As String, delta As String, Optional heading As Boolean = False)
         Dim row As New Grid With {.Margin = New Thickness(0, 5, 0, 5)}
         ' Four star columns: label, baseline, candidate and the wider delta column.
-        For Each width In {1.2, 1.0, 1.0, 1.6}
+        For Each width As Double In {1.2, 1.0, 1.0, 1.6}
             row.ColumnDefinitions.Add(New ColumnDefinition With {.Width = New GridLength(width, GridUnitType.Star)})
         Next
         Dim values = {label, before, after, delta}

@@ -24,8 +24,8 @@ Public Class PageInstancePreflight
     Public Sub ShowReport(report As InstancePreflightReport)
         CurrentReport = report
         LabInstance.Text = report.InstanceName
-        Dim errorCount = report.Findings.Count(Function(f) f.Severity = "error")
-        Dim warningCount = report.Findings.Count(Function(f) f.Severity = "warning")
+        Dim errorCount = report.Findings.Where(Function(f) f.Severity = "error").Count
+        Dim warningCount = report.Findings.Where(Function(f) f.Severity = "warning").Count
         ' Info-only findings still count as a pass.
         LabSummary.Text = If(errorCount = 0 AndAlso warningCount = 0, "体检通过，未发现声明层面的阻断问题。", $"{errorCount} 项需要处理 · {warningCount} 项建议检查") & "  ·  " & report.CheckedUtc.ToLocalTime.ToString("HH:mm:ss")
         PanResults.Children.Clear()

@@ -1,3 +1,4 @@
+Imports Threading = System.Threading
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input

@@ -45,7 +45,7 @@ Public Class PageInstanceSnapshots
         Dim Result As SnapshotCategories = Nothing
         If CheckSaves.Checked Then Result = Result Or SnapshotCategories.Saves
         If CheckMods.Checked Then Result = Result Or SnapshotCategories.Mods
-        If CheckConfig.Checked Then Result = Result Or SnapshotCategories.Config
+        If CheckConfig.Checked Then Result = Result Or SnapshotCategories.Configs
         Return Result
     End Function
 
@@ -153,7 +153,7 @@ Public Class PageInstanceSnapshots
         Dim Names As New List(Of String)
         If (Categories And SnapshotCategories.Saves) <> 0 Then Names.Add("存档（游戏进度将回退）")
         If (Categories And SnapshotCategories.Mods) <> 0 Then Names.Add("模组")
-        If (Categories And SnapshotCategories.Config) <> 0 Then Names.Add("配置")
+        If (Categories And SnapshotCategories.Configs) <> 0 Then Names.Add("配置")
 
         Dim Confirm = MyMsgBox(
             "实例：" & CurrentName & vbCrLf &
@@ -174,7 +174,7 @@ Public Class PageInstanceSnapshots
                                    Dim Result = ModSnapshots.SnapshotRestore(InstancePath, Snapshot.Id, Categories, Function() ModSnapshotIntegration.SnapshotGameGuard(InstancePath))
                                    ' The config cache is cleared only when config was restored,
                                    ' and while the operation scope is still held.
-                                   If (Categories And SnapshotCategories.Config) <> 0 Then IniClearDirectoryCache(InstancePath)
+                                   If (Categories And SnapshotCategories.Configs) <> 0 Then IniClearDirectoryCache(InstancePath)
                                    Return Result
                                End Using
                            End Function)

@@ -1,5 +1,15 @@
 Imports Newtonsoft.Json.Linq
 
+Public Class SchematicLibraryEntry
+Public Property Name As String
+''' <summary>
+''' Path below the schematics folder, with / separators.
+''' </summary>
+Public Property RelativePath As String
+Public Property Size As Long
+Public Property ModifiedUtc As Date
+End Class
+
 Public Class SchematicLibraryPage
 ''' <summary>
 ''' Starts as an empty list, so a page with no entries needs no Nothing check.

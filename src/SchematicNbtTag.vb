@@ -1,4 +1,23 @@
 ''' <summary>
+''' NBT tag kinds; each value is the tag id written in the file.
+''' </summary>
+Public Enum SchematicNbtType
+    EndTag = 0
+    ByteTag = 1
+    ShortTag = 2
+    IntTag = 3
+    LongTag = 4
+    FloatTag = 5
+    DoubleTag = 6
+    ByteArrayTag = 7
+    StringTag = 8
+    ListTag = 9
+    CompoundTag = 10
+    IntArrayTag = 11
+    LongArrayTag = 12
+End Enum
+
+''' <summary>
 ''' Represents one typed NBT node.
 ''' </summary>
 Public Class SchematicNbtTag

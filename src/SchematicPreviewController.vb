@@ -6,6 +6,25 @@ Imports System.Windows.Media.Media3D
 Imports System.Windows.Shapes
 
 ''' <summary>
+''' 预览中的选择方式；页面把下拉框的序号直接转换为它。
+''' </summary>
+Public Enum SchematicSelectionMode
+    [Single]
+    Rectangle
+    Orbit
+End Enum
+
+''' <summary>
+''' 当前按下的鼠标手势。
+''' </summary>
+Public Enum SchematicSelectionGestureKind
+    None = 0
+    Click
+    Drag
+    Orbit
+End Enum
+
+''' <summary>
 ''' 管理 WPF 原理图预览 Viewport 的相机交互与预览模型切换。
 ''' </summary>
 Public NotInheritable Class SchematicPreviewController
