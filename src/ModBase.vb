@@ -39,6 +39,16 @@ Public Module ModBase
     End Sub
 
     ''' <summary>
+    ''' 把文本复制到剪贴板。
+    ''' </summary>
+    Public Sub ClipboardSet(Text As String, Optional ShowSuccessHint As Boolean = True)
+        RunInUi(Sub()
+                    Clipboard.SetText(Text)
+                    If ShowSuccessHint Then Hint("已成功复制！", HintType.Green)
+                End Sub)
+    End Sub
+
+    ''' <summary>
     ''' 在 UI 线程执行代码；已在 UI 线程时直接执行。
     ''' </summary>
     Public Sub RunInUi(Action As Action, Optional ForceWaitUntilFinished As Boolean = False)

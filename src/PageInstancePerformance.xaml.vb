@@ -210,7 +210,7 @@ Public Class PageInstancePerformance
     End Sub
     Private Sub SnapshotsClicked() Handles BtnSnapshots.Click
         If Not IsCurrent() Then Return
-        FrmInstanceLeft.PageChange(FormMain.PageSubType.DownloadShader)
+        FrmInstanceLeft.PageChange(FormMain.PageSubType.InstanceSnapshots)
     End Sub
 
     Public Async Sub Refresh() Implements IRefreshable.Refresh

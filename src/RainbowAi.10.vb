@@ -42,8 +42,8 @@ Partial Public Module RainbowAi
 
             Dim r = Await AiToolLoop.RunAsync(
                 History.ToString(),
-                Function(PromptValue, Cancel) StreamJsonCompletionAsync(PromptValue, "", Reasoning, Progress, Cancel),
-                Function(ToolName, Arguments, Cancel) AiToolExecutor.ExecuteAsync(Root, ToolName, Arguments, Cancel),
+                Function(PromptValue, Cancel) StreamJsonCompletionAsync(ChatSystemPrompt(), PromptValue, Reasoning, Progress, Cancel),
+                Function(ToolName, Arguments, Cancel) AiWorkspaceTools.Execute(ToolName, Arguments, Root, Cancel),
                 Function(Value) SanitizeForCloud(Value, 70000),
                 Progress,
                 Token).ConfigureAwait(False)

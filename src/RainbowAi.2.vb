@@ -17,7 +17,7 @@ Partial Public Module RainbowAi
 
     ''' <summary>
     ''' Narrows the proposed actions to what may be shown for confirmation. When verified downloads
-    ''' exist, only add_missing_mod actions whose normalized target is one of the allowed targets
+    ''' exist, only add_missing_mod actions whose normalized target is one of the verified downloads
     ''' survive. Otherwise the repair-first policy decides.
     ''' </summary>
     Private Function FilterConfirmedRepairPreview(Result As DeepSeekCrashResult) As List(Of AiProposedAction)
@@ -28,7 +28,7 @@ Partial Public Module RainbowAi
             If AllActions.Count > 128 Then Return New List(Of AiProposedAction)()
             Return AllActions.Where(Function(Action) _
                 Action IsNot Nothing AndAlso "add_missing_mod".Equals(Action.ActionType) AndAlso
-                Result.AllowedRepairTargets.Contains(NormalizeCrashActionTarget("add_missing_mod", Action.Target))).ToList()
+                Result.RepairDownloads.ContainsKey(NormalizeCrashActionTarget("add_missing_mod", Action.Target))).ToList()
         End If
         Return ApplyRepairFirstPolicy(AllActions, Result.AllowedRepairTargets, Nothing,
                                       Result.HasMissingDependencyEvidence)

@@ -123,10 +123,11 @@ Partial Public Module RainbowAi
         End Try
     End Function
     ''' <summary>
-    ''' Runs launcher-side actions proposed by the assistant: page navigation, folder opening and
-    ''' patch workspaces.
+    ''' Runs launcher-side actions proposed by the assistant: page navigation, folder opening,
+    ''' patch workspaces and config edits. Plan is the chat result the actions came from; a config
+    ''' edit needs its read receipts.
     ''' </summary>
-    Public Function ExecuteAssistantActions(Actions As IEnumerable(Of AiProposedAction)) As AiExecutionResult
+    Public Function ExecuteAssistantActions(Actions As IEnumerable(Of AiProposedAction), Optional Plan As DeepSeekChatResult = Nothing) As AiExecutionResult
         Dim Result As New AiExecutionResult
         If Actions Is Nothing Then
             Result.Summary = "没有可执行的操作。"
@@ -198,6 +199,16 @@ Partial Public Module RainbowAi
                         Result.Details.Add("已生成补丁源码工作区：" & PatchResult.WorkspacePath)
                         OpenExplorer(PatchResult.WorkspacePath)
 
+                    Case "update_config"
+                        ' The file must have been read in the same chat turn, with the hash the edit expects.
+                        If Plan Is Nothing OrElse Not HasConfigReadReceipt(Plan, OneAction) Then
+                            Result.Details.Add("已拒绝未在本轮读取核验的配置修改：" & OneAction.Target)
+                            Continue For
+                        End If
+                        Dim EditResult = AiWorkspaceTools.ApplyConfigEdit(Plan.TargetRoot, OneAction.Target, OneAction.ExpectedSha256, OneAction.NewContent, AddressOf AreGameProcessesStopped, CancellationToken.None)
+                        Result.Success = Result.Success OrElse EditResult.Success
+                        Result.Details.Add(EditResult.Summary)
+
                     Case Else
                         Result.Details.Add("已拒绝未授权操作：" & Type)
                 End Select
@@ -233,15 +244,16 @@ Partial Public Module RainbowAi
             End If
             ' A backup is taken before the actions run, and the process check is handed along so
             ' it can be repeated during the work.
-            Return ModSnapshotIntegration.SnapshotWithBackup(Root, "AI 崩溃修复前", Function() ApplySafeCrashActionsCore(Actions, Version, Root, Token), Function() CanModifyTargetVersion(TargetProcessExited))
+            Return ModSnapshotIntegration.SnapshotWithBackup(Root, "AI 崩溃修复前", Function() ApplySafeCrashActionsCore(Actions, Version, Root, Token, TargetProcessExited), Function() CanModifyTargetVersion(TargetProcessExited))
         End SyncLock
     End Function
 
     Private Function ApplySafeCrashActionsCore(Actions As IEnumerable(Of AiProposedAction),
                                                Version As ModMinecraft.McInstance,
                                                Root As String,
-                                               Optional Token As CancellationToken = Nothing) As AiExecutionResult
-        Return ApplySafeCrashActionsCoreGuarded(Actions, Version, Root, Token, Nothing)
+                                               Optional Token As CancellationToken = Nothing,
+                                               Optional TargetProcessExited As Func(Of Boolean) = Nothing) As AiExecutionResult
+        Return ApplySafeCrashActionsCoreGuarded(Actions, Version, Root, Token, TargetProcessExited)
     End Function
 
 End Module

@@ -305,14 +305,13 @@ Partial Public Module RainbowAi
         Return $"{BaseEndpoint}/{NormalizedRoute}"
     End Function
     ''' <summary>
-    ''' 优先使用正式中转地址，未配置时读取开发者环境变量中的地址。
+    ''' 优先使用开发者环境变量中的地址，未设置时使用正式中转地址。
     ''' </summary>
     Private Function ResolveRelayBaseEndpoint() As String
-        ' The built-in address wins. The environment variable is read only when the constant is
-        ' blank.
-        Dim Endpoint = ProductionRelayEndpoint.Trim()
+        ' The environment variable, when set, wins. The built-in address is used otherwise.
+        Dim Endpoint = If(Environment.GetEnvironmentVariable(DeveloperRelayEndpointVariable), "").Trim()
         If String.IsNullOrWhiteSpace(Endpoint) Then
-            Endpoint = If(Environment.GetEnvironmentVariable(DeveloperRelayEndpointVariable), "").Trim()
+            Endpoint = ProductionRelayEndpoint.Trim()
         End If
         If String.IsNullOrWhiteSpace(Endpoint) Then
             ' RelayFailureMessage recognizes this case by searching the message for "尚未部署", so

@@ -101,7 +101,7 @@ Partial Public Module RainbowAi
                 Await Task.Delay(2000, Token).ConfigureAwait(False)
             End If
             SafeCallback(Status, "正在收集崩溃日志……")
-            LocalResult = Await Task.Run(Function() BuildLocalCrashResult(Version, LatestLog, Token), Token).ConfigureAwait(False)
+            LocalResult = Await Task.Run(Function() PrepareLocalCrashResult(Version, LatestLog, Token), Token).ConfigureAwait(False)
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception

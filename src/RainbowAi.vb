@@ -296,7 +296,7 @@ Partial Public Module RainbowAi
            Not OfficialUri.AbsolutePath.StartsWith("/v1/", StringComparison.Ordinal) Then
             Throw New NotSupportedException("公共 CurseForge 服务只接受官方资源 API 地址。")
         End If
-        Return "https://ai-relay.example/v1/curseforge/" & OfficialUri.PathAndQuery.Substring("/v1/".Length)
+        Return ResolveRelayBaseEndpoint() & "/curseforge/" & OfficialUri.PathAndQuery.Substring("/v1/".Length)
     End Function
 
     ''' <summary>
@@ -540,7 +540,11 @@ Partial Public Module RainbowAi
         If Result Is Nothing OrElse Version Is Nothing Then Throw New ArgumentException("缺少诊断或目标版本。")
         ' If the token is cancelled before the task starts, the task ends cancelled without
         ' running.
-        Return Task.Run(Function() PopulateRepairDownloads(Result, Version, Token), Token)
+        Return Task.Run(Function()
+                            PopulateRepairDownloads(Result, Version, Token)
+                            Result.FixActions = ApplyRepairFirstPolicy(Result.FixActions, Result.AllowedRepairTargets, Result.RepairDownloads, Result.HasMissingDependencyEvidence)
+                            Return Result
+                        End Function, Token)
     End Function
 
     Private Function BuildCloudCrashContext(RawCrashContext As String, Inventory As String,

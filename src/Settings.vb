@@ -28,7 +28,9 @@ Public NotInheritable Class Settings
         {"LaunchFolderSelect", New Entry With {.DefaultValue = ""}},
         {"LaunchInstanceSelect", New Entry With {.DefaultValue = ""}},
         {"LoginOfflineName", New Entry With {.DefaultValue = "Player"}},
-        {"VersionArgumentIndieV2", New Entry With {.DefaultValue = False, .Source = Sources.Instance}}
+        {"LaunchJavaPath", New Entry With {.DefaultValue = ""}},
+        {"VersionArgumentIndieV2", New Entry With {.DefaultValue = False, .Source = Sources.Instance}},
+        {"VersionRam", New Entry With {.DefaultValue = 4.0, .Source = Sources.Instance}}
     }
 
     Private Shared Function FilePath(Entry As Entry, Version As ModMinecraft.McInstance) As String

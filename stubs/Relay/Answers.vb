@@ -1,7 +1,6 @@
 ' Stand-in for the AI relay service's model. No language model can be had here, so every answer is
 ' built from what the request carries (crash context, repair preview, chat history, tool
 ' observations), in the JSON shapes that RainbowAi.5.vb, RainbowAi.7.vb and AiToolLoop.vb parse.
-#If RELAY Then
 Imports System.Text.Encodings.Web
 Imports System.Text.Json
 Imports System.Text.Json.Nodes
@@ -341,4 +340,3 @@ Public Module Answers
     End Function
 
 End Module
-#End If

@@ -1,7 +1,6 @@
 ' Stand-in for the AI relay service (RainbowAi.vb: ProductionRelayEndpoint), which cannot be reached
 ' from here: sessions, a streamed chat/completions whose answers are built from the request (see
 ' Answers.vb), and the CurseForge gateway. HTTPS on 127.0.0.1 with a certificate made at start.
-#If RELAY Then
 Imports System.IO
 Imports System.Net
 Imports System.Net.Http
@@ -231,4 +230,3 @@ Public Module Relay
     End Function
 
 End Module
-#End If
