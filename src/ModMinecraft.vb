@@ -212,17 +212,11 @@ Public Module ModMinecraft
             Dim Parent As String = Json("inheritsFrom")?.ToString()
             If String.IsNullOrEmpty(Parent) Then Return Json
             Dim Merged = ReadJson(Parent, Visited)
-            Dim ParentLibraries = TryCast(Merged("libraries"), JArray)
+            Dim Libraries As New JArray(If(TryCast(Json("libraries"), JArray), New JArray).Concat(If(TryCast(Merged("libraries"), JArray), New JArray)))
             For Each Item In Json.Properties()
                 Merged(Item.Name) = Item.Value.DeepClone()
             Next
-            If ParentLibraries IsNot Nothing Then
-                Dim Libraries = If(TryCast(Merged("libraries"), JArray), New JArray)
-                For Each Library In ParentLibraries
-                    Libraries.Add(Library)
-                Next
-                Merged("libraries") = Libraries
-            End If
+            Merged("libraries") = Libraries
             ' 主 JAR 属于最底层的原版，除非 JSON 另有指定。
             If Merged("jar") Is Nothing Then Merged("jar") = Parent
             If Merged("clientVersion") Is Nothing Then Merged("clientVersion") = Parent

@@ -95,6 +95,28 @@ Public Class InstanceTests
     End Sub
 
     <Fact>
+    Public Sub PreflightInspectsTheInstancesLoaderAndMods()
+        Dim Folder = MakeGameFolder()
+        File.WriteAllText(Path.Combine(Folder, "versions", "Pack", "Pack.json"),
+            "{""id"":""Pack"",""inheritsFrom"":""1.20.1"",""libraries"":[{""name"":""net.fabricmc:fabric-loader:0.15.0""}]}")
+        Directory.CreateDirectory(Path.Combine(Folder, "mods"))
+        Using Zip = Compression.ZipFile.Open(Path.Combine(Folder, "mods", "alpha.jar"), Compression.ZipArchiveMode.Create)
+            Using Writer As New StreamWriter(Zip.CreateEntry("fabric.mod.json").Open())
+                Writer.Write("{""schemaVersion"":1,""id"":""alpha"",""version"":""1.0.0"",""depends"":{""beta"":""*"",""minecraft"":""1.20.x"",""fabricloader"":"">=0.14""}}")
+            End Using
+        End Using
+        Dim Instance As New McInstance(Path.Combine(Folder, "versions", "Pack"))
+        Instance.Load()
+        Dim Manifest = ModPreflight.EnvironmentInspectInstance(Instance, False, CancellationToken.None)
+        Assert.Equal("1.20.1", Manifest.MinecraftVersion)
+        Assert.Equal("0.15.0", Manifest.Loaders("fabric"))
+        ' Only the missing mod is reported: the game and loader versions satisfy the others.
+        Dim Finding = Assert.Single(EnvironmentPreflight(Manifest))
+        Assert.Equal({"dependency_missing", "alpha"}, {Finding.Code, Finding.ModId})
+        Assert.Contains("beta", Finding.Message)
+    End Sub
+
+    <Fact>
     Public Sub SnapshotOperationRefusesASecondOperationOnTheSameRoot()
         Dim Root = MakeGameFolder()
         Using ModSnapshotIntegration.SnapshotOperation(Root)
