@@ -37,7 +37,7 @@ Public Class PerformanceTests
     <Fact>
     Public Sub CompletedIsTrustedOnlyForAZeroExit()
         ' Still running when the wait ends: interrupted, with one last sample taken.
-        Using game = StartGame("sleep 5")
+        Using game = StartGame("exec sleep 5")
             Dim handle = PerformanceSessionStart(Root, "x", game)
             PerformanceSessionWindowReady(handle)
             Threading.Thread.Sleep(300)
@@ -64,7 +64,7 @@ Public Class PerformanceTests
     <Fact>
     Public Sub StartRules()
         ' No options.txt, so the expected hash cannot match and the plan fields are dropped.
-        Using game = StartGame("sleep 5")
+        Using game = StartGame("exec sleep 5")
             Dim handle = PerformanceSessionStart(Root, "x", game, "smooth", "流畅", "r1", "abc")
             ' A repeated start for the same process returns the registered handle.
             Assert.Same(handle, PerformanceSessionStart(Root, "x", game))
