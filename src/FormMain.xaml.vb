@@ -51,7 +51,8 @@ Public Class FormMain
         LabFolder.Text = McFolderSelected
         Dim Selected = McInstanceSelected
         ListInstances.ItemsSource = McInstanceListGet()
-        ListInstances.SelectedItem = ListInstances.Items.Cast(Of McInstance)().FirstOrDefault(Function(i) i.Name = Selected?.Name)
+        ' 没有保存的选择时选中第一个实例。
+        ListInstances.SelectedItem = If(ListInstances.Items.Cast(Of McInstance)().FirstOrDefault(Function(i) i.Name = Selected?.Name), ListInstances.Items.Cast(Of McInstance)().FirstOrDefault())
     End Sub
 
     Private Sub BtnFolder_Click() Handles BtnFolder.Click

@@ -170,4 +170,16 @@ Public Class CrashAiTests
         Assert.Equal("speed = 1", File.ReadAllText(Target))
     End Sub
 
+    ' A2: a confirmed missing-mod fix whose target is a verified download is kept for the repair, which goes on to
+    ' check the instance against the analysis (none recorded here), instead of being dropped because the file is
+    ' not among the existing ones.
+    <Fact>
+    Public Sub ConfirmedMissingModFixIsKeptForVerifiedDownloads()
+        Dim Instance As New McInstance(Path.Combine(InstanceTests.MakeGameFolder(), "versions", "Pack"))
+        Dim Result As New DeepSeekCrashResult With {
+            .FixActions = New List(Of AiProposedAction) From {New AiProposedAction With {.ActionType = "add_missing_mod", .Target = "mods\beta.jar"}}}
+        Result.RepairDownloads("mods\beta.jar") = New ModCurseForgePack.CurseForgePackFile With {.ProjectId = 1, .FileId = 2}
+        Assert.Equal("目标版本与分析时不一致，请重新分析并确认补全清单。", RainbowAi.ExecuteCrashFixes(Result, Instance, Function() True).Summary)
+    End Sub
+
 End Class
