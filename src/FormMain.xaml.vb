@@ -9,6 +9,7 @@ Public Class FormMain
         InstanceSetup
         Download
         TaskManager
+        Room
     End Enum
 
     ''' <summary>
@@ -31,6 +32,7 @@ Public Class FormMain
 
     Private FrmResource As PageResource
     Private FrmTaskManager As PageTaskManager
+    Private FrmRoom As PageRoom
     Private ReadOnly HintTimer As New DispatcherTimer With {.Interval = TimeSpan.FromSeconds(3.5)}
 
     Public Sub New()
@@ -102,6 +104,10 @@ Public Class FormMain
         PageChange(PageType.TaskManager)
     End Sub
 
+    Private Sub BtnRoom_Click() Handles BtnRoom.Click
+        PageChange(PageType.Room)
+    End Sub
+
     ''' <summary>
     ''' 切换主窗口右侧的页面。
     ''' </summary>
@@ -119,6 +125,9 @@ Public Class FormMain
             Case PageType.TaskManager
                 If FrmTaskManager Is Nothing Then FrmTaskManager = New PageTaskManager
                 FrameMain.Content = FrmTaskManager
+            Case PageType.Room
+                If FrmRoom Is Nothing Then FrmRoom = New PageRoom
+                FrameMain.Content = FrmRoom
         End Select
     End Sub
 
