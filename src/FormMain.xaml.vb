@@ -49,7 +49,7 @@ Public Class FormMain
     ''' <summary>
     ''' 重新读取游戏文件夹中的实例，并选中设置中保存的实例。
     ''' </summary>
-    Private Sub RefreshInstances()
+    Friend Sub RefreshInstances()
         LabFolder.Text = McFolderSelected
         Dim Selected = McInstanceSelected
         ListInstances.ItemsSource = McInstanceListGet()

@@ -132,6 +132,7 @@ Public Module ModEnvironmentRoom
                 Return
             End If
             McInstanceSelected = Instance
+            RunInUi(Sub() FrmMain?.RefreshInstances())
             Progress($"正在启动 {Instance.Name}。进入游戏后，在多人游戏中直接连接 {Host}:{Port}。")
             McLaunchLoader.Start(Sub() McLaunchStart(Instance))
         End Sub)
