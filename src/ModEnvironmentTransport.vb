@@ -24,7 +24,7 @@ Public Module ModEnvironmentTransport
     ''' <summary>
     ''' Accepts 4 to 64 lowercase letters, digits and hyphens, not starting with a hyphen.
     ''' </summary>
-    Private ReadOnly RoomPattern As New Regex("^[a-z0-9][a-z0-9-]{3,63}$", RegexOptions.CultureInvariant)
+    Friend ReadOnly RoomPattern As New Regex("^[a-z0-9][a-z0-9-]{3,63}$", RegexOptions.CultureInvariant)
     ''' <summary>
     ''' 32 lowercase hex digits, the form Guid.ToString("N") produces in EnvironmentQueryAsync.
     ''' </summary>

@@ -1,20 +1,13 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>
 ''' 联机房间：开设房间共享所选实例的模组清单，或加入他人的房间。
 ''' </summary>
 Public Class PageRoom
 
     ''' <summary>
-    ''' 房间名规则，与环境查询使用的相同。
-    ''' </summary>
-    Private Shared ReadOnly RoomPattern As New Regex("^[a-z0-9][a-z0-9-]{3,63}$")
-
-    ''' <summary>
     ''' 检查房间名与端口；不正确时提示并返回 False。
     ''' </summary>
     Private Shared Function ReadInput(Room As String, PortText As String, ByRef Port As Integer) As Boolean
-        If Not RoomPattern.IsMatch(Room) Then
+        If Not ModEnvironmentTransport.RoomPattern.IsMatch(Room) Then
             Hint("房间名须为 4 到 64 个小写字母、数字或连字符，且不以连字符开头。", HintType.Red)
             Return False
         End If
