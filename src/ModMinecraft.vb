@@ -164,8 +164,7 @@ Public Module ModMinecraft
         ''' </summary>
         Public ReadOnly Property PathIndie As String
             Get
-                If Setup.Get("VersionArgumentIndieV2", Version:=Me) Then Return PathVersion
-                Return IO.Directory.GetParent(IO.Path.GetDirectoryName(PathVersion.TrimEnd(IO.Path.DirectorySeparatorChar))).FullName & IO.Path.DirectorySeparatorChar
+                Return If(Setup.Get("VersionArgumentIndieV2", Version:=Me), PathVersion, PathMinecraft)
             End Get
         End Property
 
