@@ -27,7 +27,6 @@ Public Class FormMain
         InstanceSchematics
         DownloadMod
         DownloadPack
-        DownloadShader
     End Enum
 
     Private FrmResource As PageResource
@@ -66,8 +65,8 @@ Public Class FormMain
 
     Private Sub ListInstances_SelectionChanged() Handles ListInstances.SelectionChanged
         Dim Instance = TryCast(ListInstances.SelectedItem, McInstance)
-        If Instance Is Nothing Then Return
-        McInstanceSelected = Instance
+        ' 没有实例时各实例页面也随之清空。
+        If Instance IsNot Nothing Then McInstanceSelected = Instance
         If PageInstanceLeft.Instance IsNot Instance Then
             PageInstanceLeft.Instance = Instance
             FrmInstanceLeft?.RefreshCurrent()

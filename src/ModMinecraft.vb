@@ -201,7 +201,7 @@ Public Module ModMinecraft
         End Sub
 
         ''' <summary>
-        ''' 读取 versions/Id/Id.json，并把 inheritsFrom 指向的版本并入：自身的字段优先，依赖库排在前面。
+        ''' 读取 versions/Id/Id.json，并把 inheritsFrom 指向的版本并入：自身的字段优先，依赖库排在前面，启动参数接在后面。
         ''' </summary>
         Private Function ReadJson(Id As String, Visited As HashSet(Of String)) As JObject
             If Not Visited.Add(Id) Then Throw New InvalidDataException("版本 JSON 的 inheritsFrom 出现循环：" & Id)
@@ -212,10 +212,18 @@ Public Module ModMinecraft
             If String.IsNullOrEmpty(Parent) Then Return Json
             Dim Merged = ReadJson(Parent, Visited)
             Dim Libraries As New JArray(If(TryCast(Json("libraries"), JArray), New JArray).Concat(If(TryCast(Merged("libraries"), JArray), New JArray)))
+            Dim Arguments = TryCast(Merged("arguments"), JObject)
             For Each Item In Json.Properties()
                 Merged(Item.Name) = Item.Value.DeepClone()
             Next
             Merged("libraries") = Libraries
+            ' 加载器的 arguments 只含它自己的几项，接在原版的后面。
+            If Arguments IsNot Nothing AndAlso TypeOf Json("arguments") Is JObject Then
+                For Each Kind In {"game", "jvm"}
+                    Arguments(Kind) = New JArray(If(TryCast(Arguments(Kind), JArray), New JArray).Concat(If(TryCast(Json("arguments")(Kind), JArray), New JArray)))
+                Next
+                Merged("arguments") = Arguments
+            End If
             ' 主 JAR 属于最底层的原版，除非 JSON 另有指定。
             If Merged("jar") Is Nothing Then Merged("jar") = Parent
             If Merged("clientVersion") Is Nothing Then Merged("clientVersion") = Parent
@@ -262,7 +270,6 @@ Public Module ModMinecraft
     ''' McLibListGet 返回的一个依赖库文件。
     ''' </summary>
     Public Class McLibToken
-        Public Property Name As String
         Public Property LocalPath As String
     End Class
 
@@ -287,11 +294,11 @@ Public Module ModMinecraft
             End If
             Dim LocalPath = IO.Path.GetFullPath(IO.Path.Combine(LibraryFolder, ArtifactPath))
             If Result.Any(Function(l) l.LocalPath = LocalPath) Then Continue For
-            Result.Add(New McLibToken With {.Name = Name, .LocalPath = LocalPath})
+            Result.Add(New McLibToken With {.LocalPath = LocalPath})
         Next
         If IncludeMainJar Then
             Dim Jar As String = If(Instance.JsonObject("jar")?.ToString(), Instance.Name)
-            Result.Add(New McLibToken With {.Name = Jar, .LocalPath = IO.Path.Combine(Instance.PathMinecraft, "versions", Jar, Jar & ".jar")})
+            Result.Add(New McLibToken With {.LocalPath = IO.Path.Combine(Instance.PathMinecraft, "versions", Jar, Jar & ".jar")})
         End If
         Return Result
     End Function
@@ -322,12 +329,6 @@ Public Module ModMinecraft
                 Return Threading.Volatile.Read(Workers) > 0
             End Get
         End Property
-        Public Sub WorkerEnter()
-            Threading.Interlocked.Increment(Workers)
-        End Sub
-        Public Sub WorkerExit()
-            Threading.Interlocked.Decrement(Workers)
-        End Sub
     End Class
     Public ReadOnly McInstanceLock As New McInstanceLockState
 

@@ -28,13 +28,13 @@ Public Class PageInstanceSetup
     End Sub
 
     Private Sub SliderRam_ValueChanged() Handles SliderRam.ValueChanged
-        If Loading OrElse PageInstanceLeft.Instance Is Nothing Then Return
+        If Loading OrElse Not IsLoaded OrElse PageInstanceLeft.Instance Is Nothing Then Return
         Setup.Set("VersionRam", SliderRam.Value, Version:=PageInstanceLeft.Instance)
         LabRam.Text = $"为 {PageInstanceLeft.Instance.Name} 分配 {SliderRam.Value:0.#} GiB 内存"
     End Sub
 
     Private Sub CheckIndie_Change(sender As Object, user As Boolean) Handles CheckIndie.Change
-        If Loading OrElse PageInstanceLeft.Instance Is Nothing Then Return
+        If Loading OrElse Not IsLoaded OrElse PageInstanceLeft.Instance Is Nothing Then Return
         Setup.Set("VersionArgumentIndieV2", CheckIndie.Checked, Version:=PageInstanceLeft.Instance)
     End Sub
 

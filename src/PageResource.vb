@@ -3,7 +3,7 @@ Imports System.Threading
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
-''' 下载页：在 Modrinth 上搜索模组、整合包或光影，点击结果打开其项目页面。
+''' 下载页：在 Modrinth 上搜索模组或整合包，点击结果打开其项目页面。
 ''' </summary>
 Public Class PageResource
     Inherits MyPageRight
@@ -25,6 +25,10 @@ Public Class PageResource
     Private ReadOnly LabStatus As New TextBlock With {.Opacity = 0.6, .Margin = New Thickness(0, 10, 0, 6), .TextWrapping = TextWrapping.Wrap}
     Private ReadOnly PanResults As New StackPanel
 
+    Shared Sub New()
+        Client.DefaultRequestHeaders.UserAgent.ParseAdd("DalneRex-Launcher/3.1 (Download)")
+    End Sub
+
     Public Sub New()
         Dim Bar As New DockPanel
         DockPanel.SetDock(BtnSearch, Dock.Right)
@@ -42,7 +46,7 @@ Public Class PageResource
     ''' 以 TargetName 为搜索词打开某一类资源的搜索。
     ''' </summary>
     Public Sub Open(SubType As FormMain.PageSubType)
-        ProjectType = If(SubType = FormMain.PageSubType.DownloadPack, "modpack", If(SubType = FormMain.PageSubType.DownloadShader, "shader", "mod"))
+        ProjectType = If(SubType = FormMain.PageSubType.DownloadPack, "modpack", "mod")
         TextSearch.Text = If(TargetName, "")
         Search()
     End Sub
@@ -50,15 +54,17 @@ Public Class PageResource
     Private Async Sub Search()
         Generation += 1
         Dim MyGeneration = Generation
-        Dim TypeName = If(ProjectType = "modpack", "整合包", If(ProjectType = "shader", "光影", "模组"))
+        Dim TypeName = If(ProjectType = "modpack", "整合包", "模组")
+        ' 控件与属性只能在界面线程读取。
+        Dim Query = TextSearch.Text.Trim(), Type = ProjectType, Instance = TargetInstance
         PanResults.Children.Clear()
         LabStatus.Text = $"正在搜索{TypeName}…"
         Try
-            Dim Hits = Await Task.Run(Function() SearchModrinth(TextSearch.Text.Trim(), ProjectType, TargetInstance))
+            Dim Hits = Await Task.Run(Function() SearchModrinth(Query, Type, Instance))
             If MyGeneration <> Generation Then Return
-            LabStatus.Text = $"{TypeName}：找到 {Hits.Count} 个结果" & If(TargetInstance Is Nothing, "", $"（适用于 {TargetInstance.Name}）")
+            LabStatus.Text = $"{TypeName}：找到 {Hits.Count} 个结果" & If(Instance Is Nothing, "", $"（适用于 {Instance.Name}）")
             For Each Hit In Hits
-                Dim Url = $"https://modrinth.com/{ProjectType}/{Hit("slug")}"
+                Dim Url = $"https://modrinth.com/{Type}/{Hit("slug")}"
                 Dim Item As New MyListItem With {.Title = CStr(Hit("title")), .Info = CStr(Hit("description")), .Height = 52, .ToolTip = Url}
                 AddHandler Item.Click, Sub() Process.Start(New ProcessStartInfo(Url) With {.UseShellExecute = True})
                 PanResults.Children.Add(Item)

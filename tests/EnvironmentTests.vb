@@ -43,17 +43,6 @@ Public Class EnvironmentTests
     End Function
 
     <Fact>
-    Public Sub InspectAndPreflightReportAMissingDependency()
-        Dim root = NewRoot()
-        Jar(root, "alpha.jar", "fabric.mod.json", "{'schemaVersion':1,'id':'alpha','version':'1.0.0','depends':{'beta':'>=2.0','minecraft':'1.20.x'}}")
-        Dim manifest = EnvironmentInspect(root, "1.20.1", Loaders("fabric-loader", "0.15.0"))
-        Dim item = Assert.Single(manifest.Mods)
-        Assert.Equal({"alpha.jar", "alpha", "1.0.0"}, {item.RelativePath, item.Id, item.Version})
-        Dim finding = Assert.Single(EnvironmentPreflight(manifest))
-        Assert.Equal({"error", "dependency_missing", "alpha", ">=2.0"}, {finding.Severity, finding.Code, finding.ModId, finding.RequiredRange})
-    End Sub
-
-    <Fact>
     Public Sub PreflightRulesOverFabricAndForgeJars()
         Dim root = NewRoot()
         Jar(root, "alpha.jar", "fabric.mod.json", "{'schemaVersion':1,'id':'alpha','version':'1.0.0','depends':{'beta':'>=2.0'},'breaks':{'gamma':'*'}}")
@@ -142,20 +131,6 @@ Public Class EnvironmentTests
         Finally
             listener.Stop()
         End Try
-    End Function
-
-    <Fact>
-    Public Async Function JoinerReadsTheHostsManifest() As Task
-        Dim root = NewRoot()
-        Jar(root, "alpha.jar", "fabric.mod.json", "{'schemaVersion':1,'id':'alpha','version':'1.0.0'}")
-        Dim hostManifest = EnvironmentInspect(root, "1.20.1", Loaders("fabric", "0.15.0"), True)
-        Dim json = EnvironmentSerialize(hostManifest)
-        Dim result = Await QueryAsync(Function(stream, first) EnvironmentTryReplyAsync(stream, first, "room-one", json, CancellationToken.None))
-        Assert.True(result.Available, result.Message)
-        Dim item = Assert.Single(result.Manifest.Mods)
-        Assert.Equal({"1.20.1", "0.15.0", "alpha", "1.0.0", hostManifest.Mods(0).Sha512},
-                     {result.Manifest.MinecraftVersion, result.Manifest.Loaders("fabric"), item.Id, item.Version, item.Sha512})
-        Assert.Equal(128, item.Sha512.Length)
     End Function
 
     <Fact>

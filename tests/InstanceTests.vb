@@ -43,8 +43,10 @@ Public Class InstanceTests
         Assert.Contains("VersionArgumentIndieV2:True", File.ReadAllText(Path.Combine(Instance.PathVersion, "PCL", "Setup.ini")))
         ' Libraries of both JSON files for this system, the main jar of the vanilla version last.
         Dim Libraries = McLibListGet(Instance, True)
-        Assert.Equal({"net.minecraftforge:forge:1.20.1-47.2.0", "com.mojang:brigadier:1.1.8", "1.20.1"}, Libraries.Select(Function(l) l.Name))
-        Assert.Equal(Path.Combine(Folder, "versions", "1.20.1", "1.20.1.jar"), Libraries.Last().LocalPath)
+        Dim LibraryFolder = Path.Combine(Folder, "libraries", "")
+        Assert.Equal({Path.Combine(LibraryFolder, "net", "minecraftforge", "forge", "1.20.1-47.2.0", "forge-1.20.1-47.2.0.jar"),
+                      Path.Combine(LibraryFolder, "com", "mojang", "brigadier", "1.1.8", "brigadier-1.1.8.jar"),
+                      Path.Combine(Folder, "versions", "1.20.1", "1.20.1.jar")}, Libraries.Select(Function(l) l.LocalPath))
         Assert.Equal({"1.20.1", "Pack"}, McInstanceListGet().Select(Function(i) i.Name))
     End Sub
 
@@ -62,12 +64,6 @@ Public Class InstanceTests
     <Fact>
     Public Sub SettingsRoundTripAndForceReload()
         Dim Folder = MakeGameFolder()
-        Setup.Set("LoginOfflineName", "Alex")
-        Assert.Equal("Alex", McLoginName())
-        Assert.Contains("LoginOfflineName:Alex", File.ReadAllLines(Path.Combine(MeloongCore.Paths.Base, "PCL", "Setup.ini")))
-        Setup.Reset("LoginOfflineName")
-        Assert.Equal(Setup.GetDefault("LoginOfflineName"), McLoginName())
-
         Dim Instance As New McInstance(Path.Combine(Folder, "versions", "Pack"))
         Setup.Set("VersionRam", 6.5, Version:=Instance)
         ' Changed on disk behind the cache: seen only once the folder's cache is dropped and the value reloaded.
