@@ -130,7 +130,7 @@ Public Module ModLaunch
                                                                   SyncLock LogLines
                                                                       Return LogLines.ToList()
                                                                   End SyncLock
-                                                              End Function, Function() True).Show())
+                                                              End Function, Function() GameProcess.HasExited AndAlso Not HasRunningMinecraft).Show())
             End Sub) With {.IsBackground = True, .Name = "游戏监视"}
         Watcher.Start()
     End Sub
