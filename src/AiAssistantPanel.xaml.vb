@@ -57,6 +57,8 @@ Public Class AiAssistantPanel
             LabProgress.Text = ""
             LabReasoning.Text = ""
             LabReply.Text = If(Result.ErrorMessage <> "", Result.ErrorMessage, Result.Reply)
+            ' 中转服务未部署、超时或不可用时错误信息都提到“中转服务”；空任务、繁忙与认证失败不提，不必打开配置。
+            If Result.ErrorMessage.Contains("中转服务") Then RainbowAi.ShowConfigurationHint()
             TextPrompt.Text = ""
             PanActionList.Children.Clear()
             For Each Action In Result.Actions
