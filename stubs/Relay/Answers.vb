@@ -15,7 +15,8 @@ Public Module Answers
     ''' <summary>
     ''' Returns (reasoning, JSON answer). The kind of request is told by its system prompt
     ''' (RainbowAi.6.vb:141/149, RainbowAi.5.vb:413); anything else is the assistant chat, whose
-    ''' history may come as the system message (RainbowAi.10.vb:45) or as the user one.
+    ''' system prompt is the tool protocol (RainbowAi.6.vb:155) and whose history, question and
+    ''' tool observations come as the user message (RainbowAi.10.vb:45).
     ''' </summary>
     Public Function Build(SystemText As String, UserText As String) As (Reasoning As String, Json As JsonObject)
         SystemText = SystemText.Replace(vbCr, "") : UserText = UserText.Replace(vbCr, "")
@@ -181,7 +182,12 @@ Public Module Answers
     ''' </summary>
     Private Function Patch(UserText As String) As (String, JsonObject)
         Dim Goal = Regex.Match(UserText, "目标 Minecraft：([^；\n]*)；加载器：([^\n]*)").Groups
-        Dim F = ReadCrash(After(UserText, "=== 已脱敏崩溃上下文 ===" & vbLf)), Files As New JsonArray(), Summary As String
+        Dim F = ReadCrash(After(UserText, "=== 已脱敏崩溃上下文 ===" & vbLf)), Draft = PatchDraft(F, Goal(1).Value, Goal(2).Value)
+        Return ($"读取 {F.Log.Count} 行日志，堆栈位置：{If(F.Frame = "", "无", F.Frame)}。", New JsonObject From {{"summary", Draft.Summary}, {"files", Draft.Files}})
+    End Function
+
+    Private Function PatchDraft(F As Facts, Minecraft As String, Loader As String) As (Summary As String, Files As JsonArray)
+        Dim Files As New JsonArray(), Summary As String
         If F.Missing.Count > 0 OrElse F.MissingClass <> "" Then
             Summary = "日志指向缺少前置或类（" & String.Join("、", F.Missing.Select(Function(Item) Item.Dep).Append(F.MissingClass).Where(Function(Item) Item <> "")) & "），补丁不能代替缺失的 Mod，请先补全。"
         ElseIf F.Frame = "" Then
@@ -190,18 +196,19 @@ Public Module Answers
             Dim Site = F.Frame.Substring(0, F.Frame.IndexOf("("c))
             Summary = $"只生成了待审查的说明草稿：崩溃停在 {Site}（{ExceptionPattern.Match(F.Fatal).Value}）。没有修改逻辑，需核对源码后再写 Mixin；未构建、未测试。"
             Files.Add(New JsonObject From {{"path", "README.md"}, {"content", String.Join(vbLf, {
-                "# 补丁草稿（待审查）", "", $"目标：Minecraft {Goal(1).Value}，{Goal(2).Value}", $"- 崩溃：{F.Fatal}",
+                "# 补丁草稿（待审查）", "", $"目标：Minecraft {Minecraft}，{Loader}", $"- 崩溃：{F.Fatal}",
                 $"- 最深的 Caused by：{If(F.RootCause = "", "无", F.RootCause)}", $"- 堆栈首个非 JDK 位置：{F.Frame}", "",
                 $"待办：取得 {Site} 在该版本下的源码并核对方法签名，再从加载器官方模板建立工程、编写 Mixin。未构建、未安装、未测试。", ""})}})
         End If
-        Return ($"读取 {F.Log.Count} 行日志，堆栈位置：{If(F.Frame = "", "无", F.Frame)}。", New JsonObject From {{"summary", Summary}, {"files", Files}})
+        Return (Summary, Files)
     End Function
 #End Region
 
 #Region "Assistant chat"
     ''' <summary>
     ''' One round of the tool loop (AiToolLoop.vb:85): ask for list_files/read_file while the question
-    ''' names a file or folder that no observation covers yet, else answer from the observations.
+    ''' names a file or folder that no observation covers yet (for a patch: the newest crash report,
+    ''' else the latest log), else answer from the observations.
     ''' </summary>
     Private Function Chat(Text As String) As (String, JsonObject)
         Dim Questions = Regex.Matches(Text, "(?ms)^玩家：(.*?)(?=\n\s*\n|\z)")
@@ -216,7 +223,7 @@ Public Module Answers
             Catch Ex As JsonException
             End Try
         Next
-        Dim Wanted = NamedPath(Question), Tool = "", Arguments As New JsonObject()
+        Dim IsPatch = Regex.IsMatch(Question, "(?i)补丁|patch"), Wanted = If(IsPatch, "crash-reports", NamedPath(Question)), Tool = "", Arguments As New JsonObject()
         If Observations.Count = 0 AndAlso Wanted <> "" Then
             If Regex.IsMatch(Wanted, "(?i)^options\.txt$|/.*\.(toml|json|cfg|properties|txt|log|ya?ml)$") Then
                 Tool = "read_file" : Arguments("path") = Wanted
@@ -226,16 +233,23 @@ Public Module Answers
                 Tool = "list_files" : Arguments("path") = Folder : Arguments("recursive") = Folder.StartsWith("config") OrElse Folder.StartsWith("defaultconfigs")
             End If
         ElseIf Not Wanted.Contains("/") AndAlso Not Wanted.EndsWith(".jar") AndAlso Wanted.Contains(".") Then
-            Dim Found = Observations.SelectMany(Function(Item) If(TryCast(Item("observation")?("files"), JsonArray), New JsonArray())).
-                Select(Function(Item) Str(Item?("path"))).FirstOrDefault(Function(Item) Item.EndsWith("/" & Wanted, StringComparison.OrdinalIgnoreCase))
+            Dim Found = Listed(Observations).FirstOrDefault(Function(Item) Item.EndsWith("/" & Wanted, StringComparison.OrdinalIgnoreCase))
             If Found IsNot Nothing AndAlso Not Observations.Any(Function(Item) Str(Item("arguments")?("path")) = Found) Then Tool = "read_file" : Arguments("path") = Found
+        ElseIf IsPatch AndAlso Not Observations.Any(Function(Item) Str(Item("tool")) = "read_file") Then
+            ' Crash report names carry their date, so the greatest name is the newest.
+            Tool = "read_file" : Arguments("path") = If(Listed(Observations).Where(Function(Item) Item.EndsWith(".txt")).Max(), "logs/latest.log")
         End If
         If Tool <> "" Then
             Return ($"问题提到 {Wanted}，已有 {Observations.Count} 条观测，先调用 {Tool}。", New JsonObject From {
                 {"reply", $"计划：先用 {Tool} 查看 {Str(Arguments("path"))}，再据实回答。"},
                 {"tool_calls", New JsonArray(New JsonObject From {{"name", Tool}, {"arguments", Arguments}})}})
         End If
-        Return ($"依据 {Observations.Count} 条观测作答。", New JsonObject From {{"reply", ChatReply(Text, Question, Observations)}, {"actions", ChatActions(Question)}})
+        Dim Notes As New List(Of String), Actions = ChatActions(Text, Question, Observations, Notes)
+        Return ($"依据 {Observations.Count} 条观测作答。", New JsonObject From {{"reply", ChatReply(Text, Question, Observations, Notes)}, {"actions", Actions}})
+    End Function
+
+    Private Function Listed(Observations As List(Of JsonObject)) As IEnumerable(Of String)
+        Return Observations.SelectMany(Function(Item) If(TryCast(Item("observation")?("files"), JsonArray), New JsonArray())).Select(Function(Item) Str(Item?("path")))
     End Function
 
     Private Function NamedPath(Question As String) As String
@@ -251,9 +265,10 @@ Public Module Answers
 
     ''' <summary>
     ''' Quotes what each observation showed: listed names, or the read lines that carry the
-    ''' question's words (in logs the error lines), with the file's SHA-256.
+    ''' question's words (in logs the error lines), with the file's SHA-256; then the notes on the
+    ''' proposed actions.
     ''' </summary>
-    Private Function ChatReply(Text As String, Question As String, Observations As List(Of JsonObject)) As String
+    Private Function ChatReply(Text As String, Question As String, Observations As List(Of JsonObject), Notes As List(Of String)) As String
         Dim Version = LineValue(Text, "当前版本："), Mods = LineValue(Text, "已安装 Mod（最多 120 个）：")
         Dim Reply As New List(Of String) From {If(Version = "", "当前未选择 Minecraft 版本。",
             $"当前版本 {Version}（Minecraft {LineValue(Text, "Minecraft：")}，{LineValue(Text, "加载器：")}），mods 中有 {If(Mods = "", 0, Mods.Split("，"c).Length)} 个文件。")}
@@ -276,15 +291,31 @@ Public Module Answers
                 Reply.Add($"{Tool} {Path}：{Clip(Result.ToJsonString(JsonOptions), 600)}")
             End If
         Next
+        Reply.AddRange(Notes)
         Reply.Add("未验证项：以上只是文件与清单的摘录，没有启动游戏验证。" & Note)
         Return String.Join(vbLf, Reply)
     End Function
 
     ''' <summary>
-    ''' Allowed action types only (RainbowAi.vb:79), named by the question's own words.
+    ''' Allowed action types only (RainbowAi.vb:79), named by the question's own words; a setting to
+    ''' change is edited in the config the loop read, a patch is drafted from the crash report it read.
     ''' </summary>
-    Private Function ChatActions(Question As String) As JsonArray
+    Private Function ChatActions(Text As String, Question As String, Observations As List(Of JsonObject), Notes As List(Of String)) As JsonArray
         Dim Actions As New JsonArray()
+        Dim Read = Observations.Where(Function(Item) Str(Item("tool")) = "read_file" AndAlso Item("observation")?("ok")?.GetValueKind() = JsonValueKind.True).ToList()
+        Dim Setting = SettingPattern.Match(Question)
+        If Setting.Success Then
+            Dim Edit = ConfigEdit(Read, Setting.Groups("key").Value, Setting.Groups("value").Value, Notes)
+            If Edit IsNot Nothing Then Actions.Add(Edit)
+        End If
+        If Regex.IsMatch(Question, "(?i)补丁|patch") Then
+            Dim Draft = PatchDraft(ReadCrash(If(Read.Select(Function(Item) Str(Item("observation")("content"))).FirstOrDefault(), "")), LineValue(Text, "Minecraft："), LineValue(Text, "加载器："))
+            Notes.Add("补丁：" & Draft.Summary)
+            If Draft.Files.Count > 0 Then
+                Actions.Add(New JsonObject From {{"type", "create_patch_workspace"}, {"label", "生成补丁草稿"}, {"reason", Clip(Draft.Summary, 300)},
+                                                 {"patch", New JsonObject From {{"summary", Draft.Summary}, {"files", Draft.Files}}}})
+            End If
+        End If
         If Question.Contains("打开") Then
             For Each Pair In {("mods", "open_mod_folder"), ("模组", "open_mod_folder"), ("崩溃报告", "open_crash_reports"), ("版本设置", "open_version_settings"), ("下载管理", "open_download_manager")}
                 If Question.Contains(Pair.Item1, StringComparison.OrdinalIgnoreCase) AndAlso Not Actions.Any(Function(Item) Str(Item("type")) = Pair.Item2) Then
@@ -292,12 +323,42 @@ Public Module Answers
                 End If
             Next
         End If
-        Dim Search = Regex.Match(Question, "(?:搜索|下载|安装|找)(?:一个|一下)?\s*([A-Za-z0-9][A-Za-z0-9 _\-.]{1,40})")
+        Dim Search = Regex.Match(Question, "(?:搜索|下载|安装|找)(?:一个|一下)?\s*(?:整合包|模组|(?i:mods?)(?![A-Za-z0-9]))?\s*([A-Za-z0-9][A-Za-z0-9 _\-.]{1,40})")
         If Search.Success Then
             Actions.Add(New JsonObject From {{"type", If(Question.Contains("整合包"), "search_modpack", "search_mod")},
                                              {"query", Search.Groups(1).Value.Trim()}, {"label", "搜索：" & Search.Groups(1).Value.Trim()}})
         End If
         Return Actions
+    End Function
+
+    ' "speed 改成 2", "把 maxFps 设为 120".
+    Private ReadOnly SettingPattern As New Regex("(?<key>[A-Za-z_][A-Za-z0-9_.\-]*)\s*(?:的值)?\s*(?:改成|改为|设为|设置为|设成|调成|调为|调到)\s*[""']?(?<value>[^\s""'，,。；;]+)")
+
+    ''' <summary>
+    ''' The update_config (RainbowAi.5.vb:349) for the one line of a read config that sets Key: its
+    ''' value replaced (quotes kept) in the read content, with the read's SHA-256. Nothing, and a
+    ''' note, when no read config has exactly one such line or nothing would change.
+    ''' </summary>
+    Private Function ConfigEdit(Read As List(Of JsonObject), Key As String, Value As String, Notes As List(Of String)) As JsonObject
+        Dim Setting As New Regex("(?m)^[ \t]*(?:[A-Za-z]:)?(?<q>[""']?)" & Regex.Escape(Key) & "\k<q>[ \t]*[=:][ \t]*(?<old>""[^""\r\n]*""|'[^'\r\n]*'|[^\s,#;]+)")
+        For Each Item In Read.Where(Function(Entry) Regex.IsMatch(Str(Entry("arguments")?("path")), "(?i)^(options\.txt$|config/|defaultconfigs/)"))
+            Dim Result = Item("observation"), Target = Str(Item("arguments")("path")), Content = Str(Result("content")), Found = Setting.Matches(Content)
+            If Found.Count <> 1 Then Continue For
+            Dim Old = Found(0).Groups("old"), Quote = If(Old.Value.Length >= 2 AndAlso """'".Contains(Old.Value(0)) AndAlso Old.Value.EndsWith(Old.Value(0)), Old.Value(0), "")
+            Dim Edited = Content.Substring(0, Old.Index) & Quote & Value & Quote & Content.Substring(Old.Index + Old.Length)
+            If Result("redacted")?.GetValueKind() = JsonValueKind.True Then
+                Notes.Add($"{Target} 的读取结果含脱敏内容，不能整份写回，未提出修改。")
+            ElseIf Edited = Content Then
+                Notes.Add($"{Target} 中 {Key} 已经是 {Value}，无需修改。")
+            Else
+                Notes.Add($"建议把 {Target} 中的 {Key} 从 {Old.Value} 改成 {Quote}{Value}{Quote}；确认后启动器会再核对文件哈希、备份并写入。")
+                Return New JsonObject From {{"type", "update_config"}, {"label", $"修改 {Target}：{Key} = {Value}"}, {"target", Target},
+                                            {"expected_sha256", Str(Result("sha256"))}, {"content", Edited}, {"reason", $"玩家要求把 {Key} 改成 {Value}"}}
+            End If
+            Return Nothing
+        Next
+        Notes.Add(If(Read.Count = 0, $"要修改 {Key}，请指明配置文件（例如 config/xxx.toml），以便先读取原文。", $"读取的配置中没有唯一一行设置 {Key}，未提出修改。"))
+        Return Nothing
     End Function
 #End Region
 
