@@ -170,6 +170,20 @@ Public Class CrashAiTests
         Assert.Equal("speed = 1", File.ReadAllText(Target))
     End Sub
 
+    ' A10: CurseForge requests go to the gateway of the relay that PCL_RAINBOW_AI_ENDPOINT names, and only for the
+    ' official API.
+    <Fact>
+    Public Sub CurseForgeGatewayFollowsTheConfiguredRelay()
+        Dim Saved = Environment.GetEnvironmentVariable("PCL_RAINBOW_AI_ENDPOINT")
+        Environment.SetEnvironmentVariable("PCL_RAINBOW_AI_ENDPOINT", "https://127.0.0.1:7443/v1/")
+        Try
+            Assert.Equal("https://127.0.0.1:7443/v1/curseforge/mods/1/files/10?x=1", RainbowAi.ResolveCurseForgeGatewayEndpoint("https://api.curseforge.com/v1/mods/1/files/10?x=1"))
+            Assert.Throws(Of NotSupportedException)(Function() RainbowAi.ResolveCurseForgeGatewayEndpoint("https://files.example/v1/mods/1"))
+        Finally
+            Environment.SetEnvironmentVariable("PCL_RAINBOW_AI_ENDPOINT", Saved)
+        End Try
+    End Sub
+
     ' A2: a confirmed missing-mod fix whose target is a verified download is kept for the repair, which goes on to
     ' check the instance against the analysis (none recorded here), instead of being dropped because the file is
     ' not among the existing ones.
