@@ -78,7 +78,7 @@ Public Class PageResource
     ''' Modrinth 的项目搜索；有目标实例时只要支持其 Minecraft 版本（模组还需支持其加载器）的项目。
     ''' </summary>
     Public Shared Function SearchModrinth(Query As String, ProjectType As String, Instance As McInstance) As List(Of JObject)
-        Dim Facets As New JArray(New JArray("project_type:" & ProjectType))
+        Dim Facets As New JArray From {New JArray("project_type:" & ProjectType)}
         If Instance IsNot Nothing Then
             If Not Instance.IsLoaded Then Instance.Load()
             Facets.Add(New JArray("versions:" & Instance.Version.VanillaName))

@@ -15,4 +15,15 @@ Partial Public Module RainbowAi
         End Try
     End Function
 
+    ''' <summary>
+    ''' Runs a confirmed update_config. The file must have been read in the same chat turn, with the
+    ''' hash the edit expects; otherwise the edit is refused.
+    ''' </summary>
+    Friend Function ApplyConfigAction(Plan As DeepSeekChatResult, Item As AiProposedAction) As AiExecutionResult
+        If Plan Is Nothing OrElse Not HasConfigReadReceipt(Plan, Item) Then
+            Return New AiExecutionResult With {.Summary = "已拒绝未在本轮读取核验的配置修改：" & Item.Target}
+        End If
+        Return AiWorkspaceTools.ApplyConfigEdit(Plan.TargetRoot, Item.Target, Item.ExpectedSha256, Item.NewContent, AddressOf AreGameProcessesStopped, Threading.CancellationToken.None)
+    End Function
+
 End Module

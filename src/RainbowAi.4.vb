@@ -200,12 +200,7 @@ Partial Public Module RainbowAi
                         OpenExplorer(PatchResult.WorkspacePath)
 
                     Case "update_config"
-                        ' The file must have been read in the same chat turn, with the hash the edit expects.
-                        If Plan Is Nothing OrElse Not HasConfigReadReceipt(Plan, OneAction) Then
-                            Result.Details.Add("已拒绝未在本轮读取核验的配置修改：" & OneAction.Target)
-                            Continue For
-                        End If
-                        Dim EditResult = AiWorkspaceTools.ApplyConfigEdit(Plan.TargetRoot, OneAction.Target, OneAction.ExpectedSha256, OneAction.NewContent, AddressOf AreGameProcessesStopped, CancellationToken.None)
+                        Dim EditResult = ApplyConfigAction(Plan, OneAction)
                         Result.Success = Result.Success OrElse EditResult.Success
                         Result.Details.Add(EditResult.Summary)
 

@@ -170,6 +170,26 @@ Public Class CrashAiTests
         Assert.Equal("speed = 1", File.ReadAllText(Target))
     End Sub
 
+    ' A7: a confirmed update_config runs only on a file read in the same chat turn, at the hash that read gave.
+    <Fact>
+    Public Sub ConfigActionNeedsTheReadOfItsChatTurn()
+        Dim Target = Write("config/a.toml", "speed = 1")
+        Dim Turn = AiToolLoop.RunAsync("把 config/a.toml 里的 speed 改成 2",
+            Function(Context, Cancel) Task.FromResult(If(Context.Contains("工具观测"), "{""reply"":""好"",""actions"":[]}",
+                                                          "{""tool_calls"":[{""name"":""read_file"",""arguments"":{""path"":""config/a.toml""}}]}")),
+            Function(Name, Arguments, Cancel) AiWorkspaceTools.Execute(Name, Arguments, Root, Cancel),
+            Function(Value) Value, Nothing, CancellationToken.None).GetAwaiter().GetResult()
+        Dim Plan As New DeepSeekChatResult With {.TargetRoot = Root, .ToolReadReceipts = Turn.ReadReceipts}
+        Dim Edit As New AiProposedAction With {.ActionType = "update_config", .Target = "config/a.toml", .ExpectedSha256 = Turn.ReadReceipts("config/a.toml"), .NewContent = "speed = 2"}
+        Assert.False(RainbowAi.ApplyConfigAction(New DeepSeekChatResult With {.TargetRoot = Root}, Edit).Success)
+        Assert.True(RainbowAi.ApplyConfigAction(Plan, Edit).Success)
+        Assert.Equal("speed = 2", File.ReadAllText(Target))
+        ' The file has changed since that read.
+        Edit.NewContent = "speed = 3"
+        Assert.False(RainbowAi.ApplyConfigAction(Plan, Edit).Success)
+        Assert.Equal("speed = 2", File.ReadAllText(Target))
+    End Sub
+
     ' A10: CurseForge requests go to the gateway of the relay that PCL_RAINBOW_AI_ENDPOINT names, and only for the
     ' official API.
     <Fact>
