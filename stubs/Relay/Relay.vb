@@ -20,6 +20,7 @@ Public Module Relay
     Private Const AccessLifetime As Integer = 900, RefreshLifetime As Integer = 30 * 86400
     ' Token -> (install id, expiry), kept in memory only.
     Private ReadOnly AccessTokens As New Dictionary(Of String, (String, DateTimeOffset)), RefreshTokens As New Dictionary(Of String, (String, DateTimeOffset))
+    ' The handler's default proxy takes HTTPS_PROXY and NO_PROXY when set (on Windows, else the system's).
     Private ReadOnly Upstream As New HttpClient(New HttpClientHandler() With {
         .AllowAutoRedirect = False, .AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate}) With {.Timeout = TimeSpan.FromSeconds(25)}
 
@@ -43,8 +44,9 @@ Public Module Relay
         App.MapPost("/v1/session/refresh", New RequestDelegate(AddressOf Refresh))
         App.MapPost("/v1/chat/completions", New RequestDelegate(AddressOf Completions))
         App.Map("/v1/curseforge/{**rest}", New RequestDelegate(AddressOf CurseForge))
-        System.Console.WriteLine($"Relay stand-in: PCL_RAINBOW_AI_ENDPOINT=https://127.0.0.1:{Port}/v1{vbLf}Certificate to trust: {CerPath}{vbLf}CurseForge gateway: " &
-                                 If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("CURSEFORGE_API_KEY")), "no CURSEFORGE_API_KEY, answers CF_NOT_CONFIGURED", "forwards with CURSEFORGE_API_KEY"))
+        System.Console.WriteLine($"Relay stand-in: PCL_RAINBOW_AI_ENDPOINT=https://127.0.0.1:{Port}/v1{vbLf}Certificate to trust: {CerPath}{vbLf}CurseForge gateway: forwards to api.curseforge.com " &
+                                 If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("CURSEFORGE_API_KEY")), "without a key", "with CURSEFORGE_API_KEY") &
+                                 If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("HTTPS_PROXY")), "", " through HTTPS_PROXY"))
         App.Run()
     End Sub
 
@@ -168,7 +170,8 @@ Public Module Relay
     End Function
 
     ''' <summary>
-    ''' Hands /v1/curseforge/* on to https://api.curseforge.com/v1/* with the x-api-key header. The
+    ''' Hands /v1/curseforge/* on to https://api.curseforge.com/v1/*, with the x-api-key header when
+    ''' CURSEFORGE_API_KEY is set (the mod sites stand-in, reached through HTTPS_PROXY, needs none). The
     ''' error codes are the ones CurseForgeGatewayFailureMessage (RainbowAi.vb:355) tells apart.
     ''' </summary>
     Private Async Function CurseForge(Context As HttpContext) As Task
@@ -176,14 +179,11 @@ Public Module Relay
         If Not Authorized(Context) Then
             Await WriteError(Context, 401, "invalid_access_token", "Unknown or expired access token.")
             Return
-        ElseIf String.IsNullOrWhiteSpace(ApiKey) Then
-            Await WriteError(Context, 503, "CF_NOT_CONFIGURED", "The CurseForge gateway has no API key (CURSEFORGE_API_KEY).")
-            Return
         End If
         ' The raw target keeps the path and query exactly as the client escaped them.
         Dim RawTarget = Context.Features.Get(Of IHttpRequestFeature)().RawTarget
         Using Request As New HttpRequestMessage(New HttpMethod(Context.Request.Method), "https://api.curseforge.com/v1/" & RawTarget.Substring(RawTarget.IndexOf("/curseforge/") + 12))
-            Request.Headers.TryAddWithoutValidation("x-api-key", ApiKey)
+            If Not String.IsNullOrWhiteSpace(ApiKey) Then Request.Headers.TryAddWithoutValidation("x-api-key", ApiKey)
             Request.Headers.TryAddWithoutValidation("Accept", "application/json")
             If HttpMethods.IsPost(Context.Request.Method) Then
                 Request.Content = New StreamContent(Context.Request.Body)
