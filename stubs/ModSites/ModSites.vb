@@ -45,7 +45,7 @@ Public Module ModSites
         Dim Port = If(Args.Length > 1, Integer.Parse(Args(1)), 7444)
         Load(Args(0))
         Dim CerPath = Path.Combine(AppContext.BaseDirectory, "modsites.cer")
-        Certificate = CreateCertificate(CerPath)
+        Certificate = CreateCertificate(CerPath, "CN=PCL mod sites stand-in", Hosts)
         Dim Listener As New TcpListener(IPAddress.Loopback, Port)
         Listener.Start()
         Console.WriteLine($"Mod sites stand-in: HTTPS_PROXY=http://127.0.0.1:{Port} (with NO_PROXY=127.0.0.1,localhost){vbLf}Certificate to trust: {CerPath}")
@@ -100,7 +100,7 @@ Public Module ModSites
         Item.Sha1 = Convert.ToHexStringLower(Sha1Bytes)
         Item.Sha512 = Convert.ToHexStringLower(SHA512.HashData(Item.Bytes))
         Item.Md5 = Convert.ToHexStringLower(MD5.HashData(Item.Bytes))
-        Item.Fingerprint = CurseForgeFingerprint(Item.Bytes)
+        Item.Fingerprint = New LocalResourceFile(FilePath).CurseForgeHash
         Item.ProjectId = ProjectId(Item.ModId)
         Item.VersionId = Base62(Sha1Bytes)
         Item.CurseForgeModId = CurseForgeModId(Item.ModId)
@@ -369,33 +369,6 @@ Public Module ModSites
         Return BitConverter.ToUInt32(SHA256.HashData(Encoding.UTF8.GetBytes(ModId)), 0) Mod 900000UI + 100000
     End Function
 
-    ''' <summary>
-    ''' As LocalResourceFile.CurseForgeHash: MurmurHash2 (seed 1) of the bytes less 9, 10, 13 and 32.
-    ''' </summary>
-    Private Function CurseForgeFingerprint(Bytes As Byte()) As UInteger
-        Dim Data = Bytes.Where(Function(b) b <> 9 AndAlso b <> 10 AndAlso b <> 13 AndAlso b <> 32).ToArray()
-        Const M As ULong = &H5BD1E995UL
-        Dim Hash As ULong = 1UL Xor CULng(Data.Length)
-        Dim Index = 0
-        Do While Data.Length - Index >= 4
-            Dim K As ULong = BitConverter.ToUInt32(Data, Index)
-            K = (K * M) And &HFFFFFFFFUL
-            K = K Xor (K >> 24)
-            K = (K * M) And &HFFFFFFFFUL
-            Hash = ((Hash * M) And &HFFFFFFFFUL) Xor K
-            Index += 4
-        Loop
-        Dim Rest = Data.Length - Index
-        If Rest > 0 Then
-            If Rest = 3 Then Hash = Hash Xor (CULng(Data(Index + 2)) << 16)
-            If Rest >= 2 Then Hash = Hash Xor (CULng(Data(Index + 1)) << 8)
-            Hash = ((Hash Xor Data(Index)) * M) And &HFFFFFFFFUL
-        End If
-        Hash = Hash Xor (Hash >> 13)
-        Hash = (Hash * M) And &HFFFFFFFFUL
-        Return CUInt(Hash Xor (Hash >> 15))
-    End Function
-
 #End Region
 
 #Region "Answers"
@@ -558,27 +531,6 @@ Public Module ModSites
 #End Region
 
 #Region "Proxy and HTTP"
-
-    ''' <summary>
-    ''' Self-signed server certificate for the sites' host names; its public part is saved as DER.
-    ''' </summary>
-    Private Function CreateCertificate(CerPath As String) As X509Certificate2
-        Using Key = RSA.Create(2048)
-            Dim Request As New CertificateRequest("CN=PCL mod sites stand-in", Key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
-            Dim Names As New SubjectAlternativeNameBuilder()
-            For Each Host In Hosts
-                Names.AddDnsName(Host)
-            Next
-            Request.CertificateExtensions.Add(Names.Build())
-            Request.CertificateExtensions.Add(New X509KeyUsageExtension(X509KeyUsageFlags.DigitalSignature Or X509KeyUsageFlags.KeyEncipherment, True))
-            Request.CertificateExtensions.Add(New X509EnhancedKeyUsageExtension(New OidCollection From {New Oid("1.3.6.1.5.5.7.3.1")}, False))
-            Using Made = Request.CreateSelfSigned(DateTimeOffset.UtcNow.AddDays(-1), DateTimeOffset.UtcNow.AddDays(90))
-                File.WriteAllBytes(CerPath, Made.Export(X509ContentType.Cert))
-                ' Windows' TLS wants the key loaded from PKCS#12, not the ephemeral one.
-                Return X509CertificateLoader.LoadPkcs12(Made.Export(X509ContentType.Pkcs12), Nothing)
-            End Using
-        End Using
-    End Function
 
     ''' <summary>
     ''' One proxy connection: "CONNECT host:443" to one of the sites opens a TLS tunnel answered

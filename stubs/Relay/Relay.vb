@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Http
 Imports System.Security.Cryptography
-Imports System.Security.Cryptography.X509Certificates
 Imports System.Text.Json.Nodes
 Imports Microsoft.AspNetCore.Builder
 Imports Microsoft.AspNetCore.Hosting
@@ -28,7 +27,7 @@ Public Module Relay
         Dim PortText = If(Args.Length > 0, Args(0), Environment.GetEnvironmentVariable("PCL_RELAY_PORT"))
         Dim Port = If(String.IsNullOrWhiteSpace(PortText), 7443, Integer.Parse(PortText))
         Dim CerPath = Path.Combine(AppContext.BaseDirectory, "relay.cer")
-        Dim Certificate = CreateCertificate(CerPath)
+        Dim Certificate = CreateCertificate(CerPath, "CN=PCL relay stand-in", {"127.0.0.1", "localhost"})
         Dim Builder = WebApplication.CreateBuilder(New String() {})
         Builder.Logging.SetMinimumLevel(LogLevel.Warning)
         Builder.WebHost.ConfigureKestrel(Sub(Options) Options.Listen(IPAddress.Loopback, Port, Sub(Listen) Listen.UseHttps(Certificate)))
@@ -49,26 +48,6 @@ Public Module Relay
                                  If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("HTTPS_PROXY")), "", " through HTTPS_PROXY"))
         App.Run()
     End Sub
-
-    ''' <summary>
-    ''' Self-signed server certificate for 127.0.0.1 and localhost; its public part is saved as DER.
-    ''' </summary>
-    Private Function CreateCertificate(CerPath As String) As X509Certificate2
-        Using Key = RSA.Create(2048)
-            Dim Request As New CertificateRequest("CN=PCL relay stand-in", Key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
-            Dim Names As New SubjectAlternativeNameBuilder()
-            Names.AddIpAddress(IPAddress.Loopback)
-            Names.AddDnsName("localhost")
-            Request.CertificateExtensions.Add(Names.Build())
-            Request.CertificateExtensions.Add(New X509KeyUsageExtension(X509KeyUsageFlags.DigitalSignature Or X509KeyUsageFlags.KeyEncipherment, True))
-            Request.CertificateExtensions.Add(New X509EnhancedKeyUsageExtension(New OidCollection From {New Oid("1.3.6.1.5.5.7.3.1")}, False))
-            Using Made = Request.CreateSelfSigned(DateTimeOffset.UtcNow.AddDays(-1), DateTimeOffset.UtcNow.AddDays(90))
-                File.WriteAllBytes(CerPath, Made.Export(X509ContentType.Cert))
-                ' Windows' TLS wants the key loaded from PKCS#12, not the ephemeral one.
-                Return X509CertificateLoader.LoadPkcs12(Made.Export(X509ContentType.Pkcs12), Nothing)
-            End Using
-        End Using
-    End Function
 
     ''' <summary>
     ''' Body {install_id, client_version} (RainbowAi.8.vb:43).
