@@ -728,7 +728,7 @@ Partial Public Class FormAiCrash
             If Not IsClosed Then
                 ' AnalyzeResult was checked on entry and is not replaced while a fix runs.
                 BtnReport.IsEnabled = AnalyzeResult.LocalAnalyzer IsNot Nothing
-                BtnPatch.IsEnabled = Not AnalyzeResult.HasMissingDependencyEvidence
+                BtnPatch.IsEnabled = Not AnalyzeResult.HasMissingDependencyEvidence AndAlso Not String.IsNullOrWhiteSpace(AnalyzeResult.RepairContext)
                 BtnClose.IsEnabled = True
                 BtnClose.Text = "关闭"
             End If

@@ -404,9 +404,9 @@ Public Module ModEnvironmentInspection
             Dim legacy = MetadataEntry(archive, "mcmod.info")
             If legacy IsNot Nothing Then
                 Dim root = ReadJson(legacy, token)
-                Dim list = If(TryCast(root, JArray), TryCast(root("modList"), JArray))
+                Dim list = If(TryCast(root, JArray), TryCast(TryCast(root, JObject)?("modList"), JArray))
                 If list IsNot Nothing Then
-                    For Each value In list
+                    For Each value In list.OfType(Of JObject)()
                         AddIdentity(item, TextValue(value("modid")), TextValue(value("version")), TextValue(value("name")), "unknown", depth > 0, True)
                     Next
                 End If
@@ -416,10 +416,10 @@ Public Module ModEnvironmentInspection
         End If
         Dim subJar = MetadataEntry(archive, "META-INF/jarjar/metadata.json")
         If subJar IsNot Nothing Then
-            Dim array = TryCast(ReadJson(subJar, token)("jars"), JArray)
+            Dim array = TryCast(TryCast(ReadJson(subJar, token), JObject)?("jars"), JArray)
             If array IsNot Nothing Then
                 For Each value In array
-                    nestedPaths.Add(TextValue(value("path")))
+                    nestedPaths.Add(TextValue(TryCast(value, JObject)?("path")))
                 Next
             End If
         End If
@@ -543,12 +543,12 @@ Public Module ModEnvironmentInspection
             Next
         Next
         For Each jar In If(TryCast(root("jars"), JArray), New JArray())
-            nestedPaths.Add(TextValue(jar("file")))
+            nestedPaths.Add(TextValue(TryCast(jar, JObject)?("file")))
         Next
     End Sub
 
     Private Sub ParseQuilt(ByVal data As JToken, ByVal item As EnvironmentMod, ByVal nestedPaths As List(Of String), ByVal nested As Boolean)
-        Dim loader = TryCast(data("quilt_loader"), JObject) : If loader Is Nothing Then Throw New FormatException("Quilt 元数据缺少 quilt_loader。")
+        Dim loader = TryCast(TryCast(data, JObject)?("quilt_loader"), JObject) : If loader Is Nothing Then Throw New FormatException("Quilt 元数据缺少 quilt_loader。")
         If TextValue(data("schema_version"), "0") <> "1" Then item.MetadataComplete = False
         Dim id = CleanId(TextValue(loader("id"))), version = TextValue(loader("version"))
         Dim minecraft = TryCast(data("minecraft"), JObject)
@@ -556,7 +556,7 @@ Public Module ModEnvironmentInspection
         Dim metadata = TryCast(loader("metadata"), JObject)
         AddIdentity(item, id, version, If(metadata Is Nothing, id, TextValue(metadata("name"), id)), side, nested, True)
         For Each provides In If(TryCast(loader("provides"), JArray), New JArray())
-            If provides.Type = JTokenType.String Then AddIdentity(item, TextValue(provides), version, "", side, True, False) Else AddIdentity(item, TextValue(provides("id")), TextValue(provides("version"), version), "", side, True, False)
+            If provides.Type = JTokenType.String Then AddIdentity(item, TextValue(provides), version, "", side, True, False) Else AddIdentity(item, TextValue(TryCast(provides, JObject)?("id")), TextValue(TryCast(provides, JObject)?("version"), version), "", side, True, False)
         Next
         For Each name In {"depends", "breaks"}
             For Each value In If(TryCast(loader(name), JArray), New JArray())

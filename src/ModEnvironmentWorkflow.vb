@@ -85,7 +85,7 @@ Public Module ModEnvironmentWorkflow
                 ' Staging and target share versionRoot, so the move is a same-volume rename and
                 ' the room folder appears only once it is complete.
                 Directory.Move(staging, newIndie)
-            Catch ex As Exception
+            Catch ex As Exception When Not TypeOf ex Is OperationCanceledException
                 ' On failure the staging folder is left in place and its path is reported.
                 Throw New IOException("创建房间实例失败。未修改原实例；临时副本位于：" & staging & vbCrLf & ex.Message, ex)
             End Try
@@ -237,7 +237,7 @@ Public Module ModEnvironmentWorkflow
                 progress?.Invoke("环境对齐完成，即将启动房间实例。")
                 Hint("已创建房间实例：" & created.Name & "，对齐 " & applied & " 个模组。", HintType.Green)
                 Return created
-            Catch ex As Exception
+            Catch ex As Exception When Not TypeOf ex Is OperationCanceledException
                 Throw New IOException("新建实例保留在：" & created.PathVersion & vbCrLf & "原实例未修改。" & vbCrLf & ex.Message, ex)
             End Try
 

@@ -340,12 +340,13 @@ Public Module ModSchematicLibrary
                 While folders.Count > 0
                     value = folders.Pop()
                     AssertNoReparse(value)
-                    ' Access 0 requests no data rights. Share 3 allows others to read and write
-                    ' but not delete, so a pinned folder cannot be renamed or removed. Creation 3
+                    ' Access 1 lists the folder, a data right that takes part in sharing checks. Share
+                    ' 3 allows others to read and write but not delete, so a pinned folder cannot be
+                    ' renamed or removed. Creation 3
                     ' opens only an existing path. Flag 0x2200000 is backup semantics plus
                     ' open-reparse-point, which yields a directory handle without following a
                     ' link.
-                    Dim handle = CreateFile(value, 0UI, 3UI, IntPtr.Zero, 3UI, &H2200000UI, IntPtr.Zero)
+                    Dim handle = CreateFile(value, 1UI, 3UI, IntPtr.Zero, 3UI, &H2200000UI, IntPtr.Zero)
                     If handle.IsInvalid Then handle.Dispose() : Throw New IOException("无法锁定投影目录，请关闭占用它的程序后重试。", New Win32Exception(Marshal.GetLastWin32Error()))
                     ' Checking again after the open, and comparing the handle's final path,
                     ' catches a folder swapped for a link between the check and the open.

@@ -105,7 +105,7 @@ Public Module ModSchematicResources
         Dim clientJarPath As String = Nothing
         Try
             clientJarPath = SchematicResolveClientJar(instance.PathVersion, token)
-        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is InvalidDataException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is UnauthorizedAccessException
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is InvalidDataException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is DecoderFallbackException OrElse TypeOf ex Is UnauthorizedAccessException
             warnings.Add($"无法解析原版资源继承链：{ex.Message}")
         End Try
         If clientJarPath IsNot Nothing AndAlso Not File.Exists(clientJarPath) Then

@@ -394,7 +394,7 @@ Partial Public Module RainbowAi
                         Result.StoppedForRunningProcess = True
                         Throw New IOException("Minecraft 已重新运行，已停止回退。")
                     End If
-                    Dim Current = ModCurseForgePack.CurseForgePackSafePath(Root, Item.Value.RelativePath)
+                    Dim Current = Item.Key
                     If File.Exists(Current) Then
                         ' A file whose hash changed since install is left where it is, and the
                         ' rollback is reported incomplete.

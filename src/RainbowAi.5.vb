@@ -167,7 +167,7 @@ Partial Public Module RainbowAi
                             Throw New IOException("单项修复回滚后的文件状态不完整。")
                         End If
                         MovedFiles.Remove(Pending.Value)
-                        Count = Math.Max(0, Count - 1)
+                        Count = MovedFiles.Count
                     Catch rollbackFailure As Exception
                         RollbackFailed = True
                         Log(rollbackFailure, "[AI] 回滚单项修复失败", LegacyLogLevel.Feedback, "出现错误")

@@ -27,6 +27,7 @@ Partial Public Module RainbowAi
         Directories.Enqueue(RootInfo)
         Dim Emitted As Integer = 0
         Dim Examined As Integer = 0
+        Dim Dropped As Boolean = False
         ' At least 100 directories are examined even for small limits. Limit 50 allows 200 and
         ' Limit 10 allows 100.
         Dim ExamineLimit As Integer = Math.Max(100, Limit * 4)
@@ -60,7 +61,7 @@ Partial Public Module RainbowAi
                     For Each ChildDirectory In Directory.EnumerateDirectories()
                         ' Queued plus examined directories together stay under ExamineLimit, so
                         ' the queue can never grow past the examine budget.
-                        If Directories.Count + Examined >= ExamineLimit Then Exit For
+                        If Directories.Count + Examined >= ExamineLimit Then Dropped = True : Exit For
                         If (ChildDirectory.Attributes And FileAttributes.ReparsePoint) <> 0 Then Continue For
                         If EnsureTrailingSeparator(Path.GetFullPath(ChildDirectory.FullName)).StartsWith(RootWithSlash, StringComparison.OrdinalIgnoreCase) Then
                             Directories.Enqueue(ChildDirectory)
@@ -76,8 +77,8 @@ Partial Public Module RainbowAi
             End Try
         End While
         ' The note also appears when exactly Limit files were listed and nothing remained, because
-        ' only the counts are checked.
-        If Emitted >= Limit OrElse Directories.Any() Then Builder.AppendLine("- [清单已达到安全上限，其余文件未发送]")
+        ' only the counts are checked. Subdirectories left out of a full queue also add it.
+        If Emitted >= Limit OrElse Directories.Any() OrElse Dropped Then Builder.AppendLine("- [清单已达到安全上限，其余文件未发送]")
     End Sub
     ''' <summary>
     ''' 限制 AI 修复只能围绕当前游戏实例的配置文件或 mods 目录中的 Mod 文件。

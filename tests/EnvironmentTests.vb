@@ -63,6 +63,23 @@ Public Class EnvironmentTests
     End Sub
 
     <Fact>
+    Public Sub InspectFlagsMetadataOfTheWrongShapePerJar()
+        Dim root = NewRoot()
+        ' Valid JSON whose top level, entries or nested-jar list are not objects.
+        Jar(root, "quilt.jar", "quilt.mod.json", "['quilt_loader']")
+        Jar(root, "quilt-provides.jar", "quilt.mod.json", "{'schema_version':1,'quilt_loader':{'id':'qlt','version':'1','provides':[[1]]}}")
+        Jar(root, "legacy.jar", "mcmod.info", "3")
+        Jar(root, "legacy-list.jar", "mcmod.info", "[1,{'modid':'old','version':'1'}]")
+        Jar(root, "fabric.jar", "fabric.mod.json", "{'schemaVersion':1,'id':'fab','version':'1','jars':['inner.jar']}")
+        Jar(root, "forge.jar", "META-INF/mods.toml", "[[mods]]" & vbLf & "modId='frg'" & vbLf & "version='1'", "META-INF/jarjar/metadata.json", "[{'path':'inner.jar'}]")
+        Jar(root, "forge-list.jar", "META-INF/mods.toml", "[[mods]]" & vbLf & "modId='frg2'" & vbLf & "version='1'", "META-INF/jarjar/metadata.json", "{'jars':['inner.jar']}")
+        Dim manifest = EnvironmentInspect(root, "1.20.1", Loaders("forge", "47.2.0"))
+        Assert.Equal({"fab", "frg", "frg2", "old", "qlt"}, manifest.Mods.Select(Function(m) m.Id).Where(Function(id) id <> "").OrderBy(Function(id) id))
+        Dim found = EnvironmentPreflight(manifest).Select(Function(f) f.Severity & ":" & f.Code).OrderBy(Function(s) s)
+        Assert.Equal({"warning:metadata_unknown", "warning:metadata_unreadable", "warning:metadata_unreadable", "warning:nested_metadata_unknown", "warning:nested_metadata_unknown"}, found.Where(Function(s) s.Contains("metadata")))
+    End Sub
+
+    <Fact>
     Public Sub InspectFollowsEachLoadersDiscoveryRules()
         Dim Scan = Function(loader As String, mc As String, names As String())
                        Dim root = NewRoot()

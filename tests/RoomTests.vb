@@ -34,6 +34,24 @@ Public Class RoomTests
     End Function
 
     <Fact>
+    Public Sub JoinerClonesAnIsolatedRoomInstanceOrCancelsQuietly()
+        Dim Folder = InstanceTests.MakeGameFolder()
+        Directory.CreateDirectory(Path.Combine(Folder, "mods"))
+        File.WriteAllText(Path.Combine(Folder, "mods", "alpha.jar"), "not a zip")
+        Dim Instance As New McInstance(Path.Combine(Folder, "versions", "Pack"))
+        Instance.Load()
+        Dim Room = CloneEnvironmentRoomInstance(Instance, "room-one", CancellationToken.None)
+        Assert.Equal(Room.PathVersion, Room.PathIndie)
+        Assert.True(File.Exists(Path.Combine(Room.PathIndie, "mods", "alpha.jar")))
+        ' A cancel during the copy stays a cancel, which the join ends quietly.
+        Using Cancelled As New CancellationTokenSource
+            Cancelled.Cancel()
+            Assert.Throws(Of OperationCanceledException)(Function() CloneEnvironmentRoomInstance(Instance, "room-one", Cancelled.Token))
+        End Using
+        Directory.Delete(Folder, True)
+    End Sub
+
+    <Fact>
     Public Async Function OtherConnectionsReachTheGameUntilTheRoomCloses() As Task
         Dim Game As New TcpListener(IPAddress.Loopback, 0)
         Game.Start()
