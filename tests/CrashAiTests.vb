@@ -28,7 +28,7 @@ Public Class CrashAiTests
         Return Analyzer
     End Function
 
-    ' A1: the local part of the crash analysis reads the newest crash report and the log.
+    ' The local part of the crash analysis reads the newest crash report and the log.
     <Fact>
     Public Sub CrashAnalyzerNamesCauseAndCapsContext()
         File.SetLastWriteTimeUtc(Write("crash-reports/crash-old-client.txt", "Suspected Mods: Old (old)"), Date.UtcNow.AddDays(-1))
@@ -57,7 +57,7 @@ Public Class CrashAiTests
         Assert.Contains(Expected, Analyzed(Root, Line).GetAiLocalSummary())
     End Sub
 
-    ' A3: the plan asks the API only for required files of projects not yet installed.
+    ' The plan asks the API only for required files of projects not yet installed.
     <Fact>
     Public Sub CurseForgePackPlanFromManifest()
         Dim Asked As New List(Of String)
@@ -102,7 +102,7 @@ Public Class CrashAiTests
         Next
     End Sub
 
-    ' A4: a patch draft is written into its own workspace, never outside it.
+    ' A patch draft is written into its own workspace, never outside it.
     <Fact>
     Public Sub PatchWorkspaceWritesDraft()
         Dim Result = AiPatchWorkspace.TryWrite("{""summary"":""s"",""files"":[{""path"":""src/main/java/a/Patch.java"",""content"":""class Patch {}""}]}", Root)
@@ -116,7 +116,7 @@ Public Class CrashAiTests
         Assert.Single(Directory.GetDirectories(Root))
     End Sub
 
-    ' A6: the assistant's read-only tools, as ChatAsync's tool loop calls them.
+    ' The assistant's read-only tools, as ChatAsync's tool loop calls them.
     <Fact>
     Public Sub WorkspaceToolsReadAndList()
         Write("config/a.toml", "speed = 1")
@@ -144,7 +144,7 @@ Public Class CrashAiTests
         Next
     End Sub
 
-    ' A8: a config edit needs the hash read_file gave and a stopped game, and keeps a backup.
+    ' A config edit needs the hash read_file gave and a stopped game, and keeps a backup.
     <Fact>
     Public Sub ConfigEditAppliesWithBackup()
         Dim Target = Write("config/a.toml", "speed = 1")
@@ -170,7 +170,7 @@ Public Class CrashAiTests
         Assert.Equal("speed = 1", File.ReadAllText(Target))
     End Sub
 
-    ' A7: a confirmed update_config runs only on a file read in the same chat turn, at the hash that read gave.
+    ' A confirmed update_config runs only on a file read in the same chat turn, at the hash that read gave.
     <Fact>
     Public Sub ConfigActionNeedsTheReadOfItsChatTurn()
         Dim Target = Write("config/a.toml", "speed = 1")
@@ -190,7 +190,7 @@ Public Class CrashAiTests
         Assert.Equal("speed = 2", File.ReadAllText(Target))
     End Sub
 
-    ' A10: CurseForge requests go to the gateway of the relay that PCL_RAINBOW_AI_ENDPOINT names, and only for the
+    ' CurseForge requests go to the gateway of the relay that PCL_RAINBOW_AI_ENDPOINT names, and only for the
     ' official API.
     <Fact>
     Public Sub CurseForgeGatewayFollowsTheConfiguredRelay()
@@ -204,7 +204,7 @@ Public Class CrashAiTests
         End Try
     End Sub
 
-    ' A2: a confirmed missing-mod fix whose target is a verified download is kept for the repair, which goes on to
+    ' A confirmed missing-mod fix whose target is a verified download is kept for the repair, which goes on to
     ' check the instance against the analysis (none recorded here), instead of being dropped because the file is
     ' not among the existing ones.
     <Fact>
