@@ -105,13 +105,13 @@ Public Module AiPatchWorkspace
             EnsureDirectory(WorkspacePath, CreatedDirectories, Token)
             For Each Entry In Entries
                 Token.ThrowIfCancellationRequested()
-                Dim Relative = Path.GetFullPath(Path.Combine(WorkspacePath, Entry.Item1.Replace("/"c, Path.DirectorySeparatorChar)))
+                Dim TargetPath = Path.GetFullPath(Path.Combine(WorkspacePath, Entry.Item1.Replace("/"c, Path.DirectorySeparatorChar)))
                 ' Appending the separator before the prefix test stops a sibling folder that
                 ' shares the workspace name as a prefix from passing. The path is resolved with
                 ' GetFullPath first, so any ".." left in it is already collapsed.
-                If Not Relative.StartsWith(WorkspacePath.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Throw New InvalidDataException("补丁路径越过工作区。")
-                EnsureDirectory(Path.GetDirectoryName(Relative), CreatedDirectories, Token)
-                WriteNewFile(Relative, Entry.Item2, CreatedFiles, Token)
+                If Not TargetPath.StartsWith(WorkspacePath.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Throw New InvalidDataException("补丁路径越过工作区。")
+                EnsureDirectory(Path.GetDirectoryName(TargetPath), CreatedDirectories, Token)
+                WriteNewFile(TargetPath, Entry.Item2, CreatedFiles, Token)
             Next
             Token.ThrowIfCancellationRequested()
             Dim ManifestPath = Path.Combine(WorkspacePath, "rainbow-patch-manifest.json")
