@@ -154,9 +154,8 @@ Public Module AiToolLoop
                             ' share one entry, and the latest read wins.
                             If OpenedPath IsNot Nothing AndAlso Regex.IsMatch(OpenedSha, "\A[0-9a-fA-F]{64}\z") Then [Partial].ReadReceipts(OpenedPath) = OpenedSha
                         End If
-                        Dim NameText As String = Name
                         Dim ObservationItem = New JObject() From {
-                            {"tool", NameText},
+                            {"tool", Name},
                             {"arguments", Call_.Item2},
                             {"observation", Observation}}
                         Dim Safe As String = Sanitize(ObservationItem.ToString(Formatting.None))
