@@ -185,8 +185,8 @@ Public Module AiWorkspaceTools
     Private Function InspectMod(Root As String, Relative As String, Token As CancellationToken) As JObject
         Dim Normalized = NormalizeRelative(Relative)
         If Not Normalized.StartsWith("mods/", StringComparison.OrdinalIgnoreCase) OrElse Not Normalized.EndsWith(".jar", StringComparison.OrdinalIgnoreCase) Then Throw New InvalidDataException("只能检查 mods 内的 JAR 声明元数据。")
-        Dim Provided = SafePath(Root, Normalized), Metadata As New JArray(), Used = 0
-        Using Stream As New FileStream(Provided, FileMode.Open, FileAccess.Read, FileShare.Read)
+        Dim JarPath = SafePath(Root, Normalized), Metadata As New JArray(), Used = 0
+        Using Stream As New FileStream(JarPath, FileMode.Open, FileAccess.Read, FileShare.Read)
             ' Caps: the JAR itself at 512 MiB, and the entry count below.
             If Stream.Length > 536870912L Then Throw New InvalidDataException("JAR 超过检查大小上限。")
             Using Archive As New ZipArchive(Stream, ZipArchiveMode.Read)
@@ -233,17 +233,17 @@ Public Module AiWorkspaceTools
         ' state between calls.
         Dim SearchUri = BuildSearchUri(Query, Minecraft, Loader), Handler As HttpMessageHandler = New HttpClientHandler() With {.AllowAutoRedirect = False, .UseCookies = False, .AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate}
         Using Client As New HttpClient(Handler, True)
-            Using LinkedToken = CancellationTokenSource.CreateLinkedTokenSource(Token)
+            Using LinkedSource = CancellationTokenSource.CreateLinkedTokenSource(Token)
                 ' 25-second limit. A timeout cancels only the linked token and surfaces as a
                 ' timeout error, not as caller cancellation.
-                LinkedToken.CancelAfter(TimeSpan.FromSeconds(25))
+                LinkedSource.CancelAfter(TimeSpan.FromSeconds(25))
                 Using Request As New HttpRequestMessage(HttpMethod.Get, SearchUri)
                     Request.Headers.UserAgent.ParseAdd("DalneRexLauncher/3.1 (AI-WorkspaceTools)")
-                    Using Response = Client.SendAsync(Request, HttpCompletionOption.ResponseHeadersRead, LinkedToken.Token).GetAwaiter().GetResult()
+                    Using Response = Client.SendAsync(Request, HttpCompletionOption.ResponseHeadersRead, LinkedSource.Token).GetAwaiter().GetResult()
                         If Not Response.IsSuccessStatusCode Then Throw New InvalidDataException("Modrinth 搜索失败，HTTP " & CInt(Response.StatusCode) & "；未跟随重定向。")
                         Using Input = Response.Content.ReadAsStreamAsync().GetAwaiter().GetResult()
                             ' The response body is capped at 512 KiB before parsing.
-                            Dim RawBytes = ReadBounded(Input, 524288, LinkedToken.Token), Parsed = JObject.Parse(Decode(RawBytes))
+                            Dim RawBytes = ReadBounded(Input, 524288, LinkedSource.Token), Parsed = JObject.Parse(Decode(RawBytes))
                             Dim Hits = TryCast(Parsed("hits"), JArray)
                             If Hits Is Nothing Then Throw New InvalidDataException("官方搜索返回格式无效。")
                             Dim Results As New JArray()
