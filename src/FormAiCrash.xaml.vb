@@ -423,16 +423,16 @@ Partial Public Class FormAiCrash
             Topmost = False
             Hide()
             If ModMain.FrmMain IsNot Nothing Then ModMain.FrmMain.ShowWindowToTop()
-            Dim ExtraFileNames As New List(Of String)
+            Dim ExtraFiles As New List(Of String)
             If TargetVersion IsNot Nothing Then
                 ' PathVersion and Name are joined directly, so PathVersion must end with a path
                 ' separator. The JSON file is attached only if it exists.
                 Dim TargetJson = $"{TargetVersion.PathVersion}{TargetVersion.Name}.json"
-                If IO.File.Exists(TargetJson) Then ExtraFileNames.Add(TargetJson)
+                If IO.File.Exists(TargetJson) Then ExtraFiles.Add(TargetJson)
             End If
-            ExtraFileNames.Add(MeloongCore.Paths.Base & "PCL\Log1.txt")
-            ExtraFileNames.Add(MeloongCore.Paths.Base & "PCL\LatestLaunch.bat")
-            AnalyzeResult.LocalAnalyzer.Output(False, ExtraFileNames)
+            ExtraFiles.Add(MeloongCore.Paths.Base & "PCL\Log1.txt")
+            ExtraFiles.Add(MeloongCore.Paths.Base & "PCL\LatestLaunch.bat")
+            AnalyzeResult.LocalAnalyzer.Output(False, ExtraFiles)
         Catch ex As Exception
             FailureMessage = "打开原有错误报告失败：" & ex.GetDisplay(False)
             RainbowCompatibility.Log(ex, "打开原有崩溃报告失败", LegacyLogLevel.Feedback, "出现错误")
