@@ -15,7 +15,7 @@ Imports Relay.Answers
 
 Public Module Relay
 
-    ' The client accepts expires_in 30..86400 and refresh_expires_in 300..31622400 (RainbowAi.vb:240-243).
+    ' The client accepts expires_in 30..86400 and refresh_expires_in 300..31622400 (RainbowAi.vb).
     Private Const AccessLifetime As Integer = 900, RefreshLifetime As Integer = 30 * 86400
     ' Token -> (install id, expiry), kept in memory only.
     Private ReadOnly AccessTokens As New Dictionary(Of String, (String, DateTimeOffset)), RefreshTokens As New Dictionary(Of String, (String, DateTimeOffset))
@@ -50,7 +50,7 @@ Public Module Relay
     End Sub
 
     ''' <summary>
-    ''' Body {install_id, client_version} (RainbowAi.8.vb:43).
+    ''' Body {install_id, client_version} (RainbowAiRelayTokens.vb).
     ''' </summary>
     Private Async Function Register(Context As HttpContext) As Task
         Dim InstallId As Guid
@@ -63,7 +63,7 @@ Public Module Relay
 
     ''' <summary>
     ''' Body {refresh_token}; single use, a new pair replaces it. On 401 the client clears its
-    ''' session and registers again (RainbowAi.8.vb:32).
+    ''' session and registers again (RainbowAiRelayTokens.vb).
     ''' </summary>
     Private Async Function Refresh(Context As HttpContext) As Task
         Dim Token = Str((Await ReadJson(Context))?("refresh_token")), Entry As (InstallId As String, Expires As DateTimeOffset) = Nothing
@@ -78,7 +78,7 @@ Public Module Relay
     End Function
 
     ''' <summary>
-    ''' The fields ParseRelayTokenBundle (RainbowAi.vb:223) reads.
+    ''' The fields ParseRelayTokenBundle (RainbowAi.vb) reads.
     ''' </summary>
     Private Function IssueTokens(Context As HttpContext, InstallId As String) As Task
         Dim Access = "rat_" & NewToken(), RefreshToken = "rrt_" & NewToken()
@@ -109,7 +109,7 @@ Public Module Relay
     End Function
 
     ''' <summary>
-    ''' Streams the built answer the way StreamJsonCompletionAttemptAsync (RainbowAi.11.vb) reads
+    ''' Streams the built answer the way StreamJsonCompletionAttemptAsync (RainbowAiCompletionStream.vb) reads
     ''' it: SSE "data:" lines with choices[0].delta.reasoning_content / content, then
     ''' finish_reason "stop" and [DONE].
     ''' </summary>
@@ -151,7 +151,7 @@ Public Module Relay
     ''' <summary>
     ''' Hands /v1/curseforge/* on to https://api.curseforge.com/v1/*, with the x-api-key header when
     ''' CURSEFORGE_API_KEY is set (the mod sites stand-in, reached through HTTPS_PROXY, needs none). The
-    ''' error codes are the ones CurseForgeGatewayFailureMessage (RainbowAi.vb:355) tells apart.
+    ''' error codes are the ones CurseForgeGatewayFailureMessage (RainbowAi.vb) tells apart.
     ''' </summary>
     Private Async Function CurseForge(Context As HttpContext) As Task
         Dim ApiKey = Environment.GetEnvironmentVariable("CURSEFORGE_API_KEY"), Response As HttpResponseMessage = Nothing, Failure = ""
@@ -202,7 +202,7 @@ Public Module Relay
     End Function
 
     ''' <summary>
-    ''' Errors are {"error":{"code","message"}}; the gateway client reads error.code (RainbowAi.9.vb:53).
+    ''' Errors are {"error":{"code","message"}}; the gateway client reads error.code (RainbowAiCrashAnalysis.vb).
     ''' </summary>
     Private Function WriteError(Context As HttpContext, Status As Integer, Code As String, Message As String) As Task
         Return WriteJson(Context, Status, New JsonObject From {{"error", New JsonObject From {{"code", Code}, {"message", Message}}}})
