@@ -272,7 +272,7 @@ Public Module ModSchematicDocument
     Friend Sub CheckEditedCellAttachments(document As SchematicDocument, region As SchematicRegion, isEdited As Func(Of Integer, Boolean), token As CancellationToken)
         ' Sponge v3 keeps block entities inside the Blocks compound. The other formats keep
         ' them on the region tag itself.
-        Dim metadata = If(document.Format = "sponge" AndAlso document.FormatVersion = 3, RequiredCompound(region.SourceTag, "Blocks"), region.SourceTag)
+        Dim blockContainer = If(document.Format = "sponge" AndAlso document.FormatVersion = 3, RequiredCompound(region.SourceTag, "Blocks"), region.SourceTag)
         ' Any pending tick list that is non-empty, or not a list at all, blocks every edit in
         ' the region. The tick positions are not checked against the edited cells.
         For Each key In {"PendingBlockTicks", "PendingFluidTicks", "block_ticks", "fluid_ticks"}
@@ -282,8 +282,8 @@ Public Module ModSchematicDocument
             End If
         Next
         For Each key In {"TileEntities", "BlockEntities"}
-            If metadata.ContainsKey(key) Then
-                For Each entry In ListValue(metadata, key, SchematicNbtType.CompoundTag)
+            If blockContainer.ContainsKey(key) Then
+                For Each entry In ListValue(blockContainer, key, SchematicNbtType.CompoundTag)
                     token.ThrowIfCancellationRequested() : Dim data = Compound(entry), position As Integer()
                     Try
                         ' Litematica entities carry x/y/z ints, while Sponge uses a three-item
