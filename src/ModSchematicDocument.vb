@@ -31,8 +31,7 @@ Public Module ModSchematicDocument
             Dim totalCells As Long = 0
             For Each item In regions
                 token.ThrowIfCancellationRequested()
-                Dim region = ReadLitematicRegion(item.Key, Compound(item.Value), totalCells, token)
-                document.Regions.Add(region)
+                document.Regions.Add(ReadLitematicRegion(item.Key, Compound(item.Value), totalCells, token))
             Next
         Else
             document.Format = "sponge"
