@@ -77,7 +77,7 @@ Public Module ModSchematicLibrary
                             Dim entry = MakeEntry(folder, child)
                             ' Same 1 byte to 64 MiB range as OpenSource, so every listed file
                             ' passes its size check.
-                            If entry.Size <= 0 OrElse entry.Size > 64L * 1024 * 1024 Then
+                            If entry.Size <= 0 OrElse entry.Size > SchematicMaxFileBytes Then
                                 page.SkippedCount += 1
                             Else
                                 matches.Add(entry)
@@ -374,7 +374,7 @@ Public Module ModSchematicLibrary
         ' FileShare.Read lets others read but not write while this stream is open.
         Dim stream As New FileStream(pathValue, FileMode.Open, FileAccess.Read, FileShare.Read)
         Try
-            If stream.Length <= 0 OrElse stream.Length > 64L * 1024 * 1024 Then Throw New InvalidDataException("投影文件为空或超过 64 MiB 限制。")
+            If stream.Length <= 0 OrElse stream.Length > SchematicMaxFileBytes Then Throw New InvalidDataException("投影文件为空或超过 64 MiB 限制。")
             RequireFinalPath(stream.SafeFileHandle, pathValue)
             Return stream
         Catch
