@@ -42,7 +42,7 @@ Public Module ModSchematicNames
 
     Public Function SchematicLoadChineseNamesFromAssets(assets As SchematicNameAssetSource, resources As SchematicResourceSet, states As IEnumerable(Of String), Optional token As CancellationToken = Nothing) As Dictionary(Of String, String)
         If resources Is Nothing OrElse states Is Nothing Then Throw New ArgumentNullException(NameOf(resources))
-        Dim names As New Dictionary(Of String, String)(StringComparer.Ordinal)
+        Dim stateSuffixes As New Dictionary(Of String, String)(StringComparer.Ordinal)
         Dim namespaces As New Dictionary(Of String, HashSet(Of String))(StringComparer.Ordinal)
         For Each state In states
             token.ThrowIfCancellationRequested()
@@ -56,13 +56,13 @@ Public Module ModSchematicNames
             If path.Split("/"c).Any(Function(part) part.Length = 0 OrElse part = "." OrElse part = "..") Then Continue For
             ' Counts distinct states, since a repeated state overwrites its own entry. Once the
             ' cap is hit, every later state keeps its raw ID.
-            If names.Count >= 65536 Then
+            If stateSuffixes.Count >= 65536 Then
                 resources.Warn("中文名称请求超过 65536 个状态，后续状态保留原始 ID。")
                 Exit For
             End If
             If Not namespaces.ContainsKey(ns) Then
                 ' States in a namespace beyond the first 256 are skipped, not truncated, so they
-                ' never reach names.
+                ' never reach stateSuffixes.
                 If namespaces.Count >= 256 Then Continue For
                 namespaces(ns) = New HashSet(Of String)(StringComparer.Ordinal)
             End If
@@ -72,13 +72,13 @@ Public Module ModSchematicNames
             Dim suffix = ns & "." & path.Replace("/"c, "."c)
             namespaces(ns).Add("block." & suffix)
             namespaces(ns).Add("item." & suffix)
-            names(state) = suffix
+            stateSuffixes(state) = suffix
         Next
         ' Shared across every file of every namespace through ByRef, so the 64 MiB budget is
         ' global.
         Dim bytesLoaded As Long = 0
-        Dim names_result As New Dictionary(Of String, String)(StringComparer.Ordinal)
-        If names.Count = 0 Then Return names_result
+        Dim translations As New Dictionary(Of String, String)(StringComparer.Ordinal)
+        If stateSuffixes.Count = 0 Then Return translations
         Dim objects As JObject = Nothing
         If assets IsNot Nothing Then
             Try
@@ -92,7 +92,7 @@ Public Module ModSchematicNames
         For Each item In namespaces.OrderBy(Function(pair) pair.Key, StringComparer.Ordinal)
             token.ThrowIfCancellationRequested()
             Dim ns = item.Key
-            ' Later files overwrite earlier keys in names_result, and resource packs run after the
+            ' Later files overwrite earlier keys in translations, and resource packs run after the
             ' local index, so a pack translation replaces a local one.
             Dim paths = {"lang/zh_CN.lang", "lang/zh_cn.lang", "lang/zh_cn.json"}
             If objects IsNot Nothing Then
@@ -101,7 +101,7 @@ Public Module ModSchematicNames
                     Dim bytes As Byte()
                     Try
                         bytes = ReadAssetObject(assets, objects, logical, token)
-                        If bytes IsNot Nothing Then MergeLanguage(logical, bytes, item.Value, names_result, bytesLoaded, token)
+                        If bytes IsNot Nothing Then MergeLanguage(logical, bytes, item.Value, translations, bytesLoaded, token)
                     Catch ex As NameBudgetExceededException
                         resources.Warn("中文语言读取达到 64 MiB 上限，后续名称保留原始 ID。")
                         Exit For
@@ -117,7 +117,7 @@ Public Module ModSchematicNames
                 resources.VisitResources(paths.Select(Function(suffix) "assets/" & ns & "/" & suffix),
                     Sub(path, bytes)
                         Try
-                            MergeLanguage(path, bytes, item.Value, names_result, bytesLoaded, token)
+                            MergeLanguage(path, bytes, item.Value, translations, bytesLoaded, token)
                         Catch ex As Exception When IsReadFailure(ex)
                             resources.Warn("忽略无效的中文语言资源 " & path & "，保留已有译名：" & ex.Message)
                         End Try
@@ -130,10 +130,10 @@ Public Module ModSchematicNames
             End Try
         Next
         Dim result As New Dictionary(Of String, String)(StringComparer.Ordinal)
-        For Each name In names
+        For Each name In stateSuffixes
             Dim value As String = Nothing
             ' When both keys exist, the block name wins over the item name.
-            If names_result.TryGetValue("block." & name.Value, value) OrElse names_result.TryGetValue("item." & name.Value, value) Then
+            If translations.TryGetValue("block." & name.Value, value) OrElse translations.TryGetValue("item." & name.Value, value) Then
                 result(name.Key) = value
             End If
         Next
