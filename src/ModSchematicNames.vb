@@ -272,13 +272,13 @@ Public Module ModSchematicNames
         Dim nodes As Integer
         ' The first pass only counts tokens and string lengths, so oversized or deeply nested
         ' documents are rejected before any tree is built.
-        Using low As New Newtonsoft.Json.JsonTextReader(New StringReader(text)) With {.MaxDepth = 16, .DateParseHandling = Newtonsoft.Json.DateParseHandling.None}
-            While low.Read()
+        Using scanner As New Newtonsoft.Json.JsonTextReader(New StringReader(text)) With {.MaxDepth = 16, .DateParseHandling = Newtonsoft.Json.DateParseHandling.None}
+            While scanner.Read()
                 nodes += 1
                 ' Checks for cancellation every 256 tokens.
                 If (nodes And 255) = 0 Then token.ThrowIfCancellationRequested()
                 If nodes > 200000 Then Throw New InvalidDataException("中文资源 JSON 节点过多。")
-                If TypeOf low.Value Is String AndAlso CStr(low.Value).Length > 32768 Then Throw New InvalidDataException("中文资源 JSON 字符串过长。")
+                If TypeOf scanner.Value Is String AndAlso CStr(scanner.Value).Length > 32768 Then Throw New InvalidDataException("中文资源 JSON 字符串过长。")
             End While
         End Using
         token.ThrowIfCancellationRequested()
