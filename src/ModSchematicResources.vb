@@ -13,7 +13,7 @@ Imports Newtonsoft.Json.Linq
 ''' </summary>
 Public Module ModSchematicResources
 
-    Private Const RejectedUncPrefix As String = "\\"
+    Private Const UncPrefix As String = "\\"
     Private Const DeviceNamespacePrefix As String = "\\?\"
     Private Const DeviceUncPrefix As String = "\\?\UNC\"
 
@@ -327,7 +327,7 @@ Public Module ModSchematicResources
 
     Friend Function ResourceFullPath(value As String) As String
         ' Device paths (\\?\ and \\.\) are rejected.
-        If String.IsNullOrWhiteSpace(value) OrElse Not Path.IsPathRooted(value) OrElse value.StartsWith(DeviceNamespacePrefix, StringComparison.Ordinal) OrElse value.StartsWith(RejectedUncPrefix & ".\", StringComparison.Ordinal) Then Throw New InvalidDataException("资源来源必须是普通绝对路径。")
+        If String.IsNullOrWhiteSpace(value) OrElse Not Path.IsPathRooted(value) OrElse value.StartsWith(DeviceNamespacePrefix, StringComparison.Ordinal) OrElse value.StartsWith(UncPrefix & ".\", StringComparison.Ordinal) Then Throw New InvalidDataException("资源来源必须是普通绝对路径。")
         Dim root = Path.GetPathRoot(value)
         ' Segments are checked before GetFullPath, so ".." is rejected instead of being normalized
         ' away.
@@ -365,7 +365,7 @@ Public Module ModSchematicResources
         ' \\?\UNC\server\share becomes \\server\share and \\?\C:\x becomes C:\x, so they can be
         ' compared with GetFullPath.
         If resolved.StartsWith(DeviceUncPrefix, StringComparison.OrdinalIgnoreCase) Then
-            resolved = RejectedUncPrefix & resolved.Substring(DeviceUncPrefix.Length)
+            resolved = UncPrefix & resolved.Substring(DeviceUncPrefix.Length)
         ElseIf resolved.StartsWith(DeviceNamespacePrefix, StringComparison.Ordinal) Then
             resolved = resolved.Substring(DeviceNamespacePrefix.Length)
         End If
