@@ -255,21 +255,21 @@ Public Module ModSchematicNbt
             Dim Result As New System.Text.StringBuilder(byteLength)
             Dim Index As Integer
             Do While Index < byteLength
-                Dim B0 As Integer = bytes(Index)
+                Dim LeadByte As Integer = bytes(Index)
                 Index += 1
                 ' A zero byte is not accepted in single-byte form. Modified UTF-8 writes U+0000 as
                 ' the two bytes C0 80, which the branch below decodes and allows.
-                If B0 > 0 AndAlso B0 < 128 Then
-                    Result.Append(ChrW(B0))
-                ElseIf (B0 And &HE0) = &HC0 Then
+                If LeadByte > 0 AndAlso LeadByte < 128 Then
+                    Result.Append(ChrW(LeadByte))
+                ElseIf (LeadByte And &HE0) = &HC0 Then
                     If Index >= byteLength OrElse (bytes(Index) And &HC0) <> &H80 Then Throw New System.IO.InvalidDataException("NBT modified UTF-8 无效。")
-                    Dim ch As Integer = ((B0 And &H1F) << 6) Or (bytes(Index) And &H3F)
+                    Dim ch As Integer = ((LeadByte And &H1F) << 6) Or (bytes(Index) And &H3F)
                     Index += 1
                     If ch <> 0 AndAlso ch < 128 Then Throw New System.IO.InvalidDataException("NBT modified UTF-8 存在非法过长编码。")
                     Result.Append(ChrW(ch))
-                ElseIf (B0 And &HF0) = &HE0 Then
+                ElseIf (LeadByte And &HF0) = &HE0 Then
                     If Index + 1 >= byteLength OrElse (bytes(Index) And &HC0) <> &H80 OrElse (bytes(Index + 1) And &HC0) <> &H80 Then Throw New System.IO.InvalidDataException("NBT modified UTF-8 无效。")
-                    Dim ch As Integer = ((B0 And &HF) << 12) Or ((bytes(Index) And &H3F) << 6) Or (bytes(Index + 1) And &H3F)
+                    Dim ch As Integer = ((LeadByte And &HF) << 12) Or ((bytes(Index) And &H3F) << 6) Or (bytes(Index + 1) And &H3F)
                     Index += 2
                     If ch < 2048 Then Throw New System.IO.InvalidDataException("NBT modified UTF-8 存在非法过长编码。")
                     Result.Append(ChrW(ch))
