@@ -19,10 +19,10 @@ Public Module ModEnvironmentWorkflow
         ' ignore case.
         If first.Loaders.Any(Function(item) Not second.Loaders.ContainsKey(item.Key) OrElse second.Loaders(item.Key) <> item.Value) Then Return False
 
-        Dim localized = second.Mods.ToDictionary(Function(item) item.RelativePath, StringComparer.OrdinalIgnoreCase)
+        Dim secondByPath = second.Mods.ToDictionary(Function(item) item.RelativePath, StringComparer.OrdinalIgnoreCase)
         For Each source In first.Mods
             Dim localMod As EnvironmentMod = Nothing
-            If Not localized.TryGetValue(source.RelativePath, localMod) OrElse
+            If Not secondByPath.TryGetValue(source.RelativePath, localMod) OrElse
                source.Size <> localMod.Size OrElse
                Not String.Equals(source.Sha512, localMod.Sha512, StringComparison.OrdinalIgnoreCase) OrElse
                Not String.Equals(source.Sha1, localMod.Sha1, StringComparison.OrdinalIgnoreCase) Then
@@ -208,13 +208,13 @@ Public Module ModEnvironmentWorkflow
             created = Await Task.Run(Function() ModEnvironmentWorkflow.CloneEnvironmentRoomInstance(source, room, token), token)
 
             Try
-                Dim localized = Await Task.Run(Function() ModPreflight.EnvironmentInspectInstance(created, True, token), token)
+                Dim createdManifest = Await Task.Run(Function() ModPreflight.EnvironmentInspectInstance(created, True, token), token)
                 ' The clone must match what was inspected before. Otherwise the plan computed
                 ' earlier no longer describes it.
-                If Not ModEnvironmentWorkflow.SameLocalEnvironment(localManifest, localized) Then Throw New InvalidDataException("复制期间本地模组发生变化，请重新检查；本次未应用下载文件。")
+                If Not ModEnvironmentWorkflow.SameLocalEnvironment(localManifest, createdManifest) Then Throw New InvalidDataException("复制期间本地模组发生变化，请重新检查；本次未应用下载文件。")
                 ' Plan and downloads are recomputed from the clone, since that is where they are
                 ' applied.
-                Dim environmentPlan = EnvironmentCompare(host, localized)
+                Dim environmentPlan = EnvironmentCompare(host, createdManifest)
                 If environmentPlan.Blockers.Count > 0 Then Throw New InvalidDataException(String.Join(vbCrLf, environmentPlan.Blockers))
                 Dim createdPreview = Await ModEnvironmentAlignment.EnvironmentResolveAsync(environmentPlan, token)
                 If createdPreview.UnsupportedItems.Count > 0 Then Throw New InvalidDataException(String.Join(vbCrLf, createdPreview.UnsupportedItems))
