@@ -414,9 +414,9 @@ Public Module ModEnvironmentInspection
                 item.MetadataComplete = False
             End If
         End If
-        Dim subJar = MetadataEntry(archive, "META-INF/jarjar/metadata.json")
-        If subJar IsNot Nothing Then
-            Dim array = TryCast(TryCast(ReadJson(subJar, token), JObject)?("jars"), JArray)
+        Dim jarJarMetadata = MetadataEntry(archive, "META-INF/jarjar/metadata.json")
+        If jarJarMetadata IsNot Nothing Then
+            Dim array = TryCast(TryCast(ReadJson(jarJarMetadata, token), JObject)?("jars"), JArray)
             If array IsNot Nothing Then
                 For Each value In array
                     nestedPaths.Add(TextValue(TryCast(value, JObject)?("path")))
@@ -842,14 +842,14 @@ Public Module ModEnvironmentInspection
                     findings.Add(Finding("warning", "constraint_unknown", depender & " 包含条件或组合依赖，需由加载器最终判断。", depender, dependency.VersionRange))
                     Continue For
                 End If
-                Dim versions As List(Of ModProvider) = Nothing
-                If Not provided.TryGetValue(dependency.Id, versions) Then
+                Dim providers As List(Of ModProvider) = Nothing
+                If Not provided.TryGetValue(dependency.Id, providers) Then
                     If dependency.Required Then findings.Add(Finding(If(dependency.Soft OrElse scopeUnknown OrElse secondLoader OrElse overridesPresent, "warning", "error"), "dependency_missing", depender & " 需要 " & dependency.Id & " " & dependency.VersionRange & "，当前未识别到该依赖。", depender, dependency.VersionRange))
                     Continue For
                 End If
                 ' One matching provider is enough for a requirement. For an incompatibility, any
                 ' matching provider triggers it.
-                Dim matches = versions.Select(Function(candidate) EnvironmentVersionMatches(candidate.Version, dependency.VersionRange, dependency.Syntax)).ToList()
+                Dim matches = providers.Select(Function(candidate) EnvironmentVersionMatches(candidate.Version, dependency.VersionRange, dependency.Syntax)).ToList()
                 Dim anyMatched = matches.Any(Function(value) value.HasValue AndAlso value.Value)
                 Dim anyUnknown = matches.Any(Function(value) Not value.HasValue)
                 If dependency.Incompatible Then
