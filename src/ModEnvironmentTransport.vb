@@ -160,31 +160,31 @@ Public Module ModEnvironmentTransport
         ' Case-insensitive, so entries differing only in letter case count as the same file.
         Dim files As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each token In mods
-            Dim core = TryCast(token, JObject)
-            RequireFields(core, "RelativePath", "Id", "Name", "Version", "Side", "Sha512", "Sha1", "Size", "Dependencies", "ProvidedIds", "DeclaredIds", "ProvidedVersions", "ProvidedSides", "MetadataKinds", "MetadataComplete", "HasUnresolvedNestedMods")
-            Dim relative = RequireString(core, "RelativePath", 180)
+            Dim modEntry = TryCast(token, JObject)
+            RequireFields(modEntry, "RelativePath", "Id", "Name", "Version", "Side", "Sha512", "Sha1", "Size", "Dependencies", "ProvidedIds", "DeclaredIds", "ProvidedVersions", "ProvidedSides", "MetadataKinds", "MetadataComplete", "HasUnresolvedNestedMods")
+            Dim relative = RequireString(modEntry, "RelativePath", 180)
             If Not IsSafeRelativeModName(relative) OrElse Not files.Add(relative) Then Throw New InvalidDataException("模组文件名无效或重复。")
             Dim item As New EnvironmentMod() With {
                 .RelativePath = relative,
-                .Id = RequireString(core, "Id", 256),
-                .Name = RequireString(core, "Name", 256),
-                .Version = RequireString(core, "Version", 256),
-                .Side = RequireSide(core, "Side"),
-                .Sha512 = RequireHash(core, "Sha512", 128),
-                .Sha1 = RequireHash(core, "Sha1", 40),
-                .Size = RequireInteger(core, "Size", 0, 2147483648L),
-                .MetadataComplete = RequireBoolean(core, "MetadataComplete"),
-                .HasUnresolvedNestedMods = RequireBoolean(core, "HasUnresolvedNestedMods")
+                .Id = RequireString(modEntry, "Id", 256),
+                .Name = RequireString(modEntry, "Name", 256),
+                .Version = RequireString(modEntry, "Version", 256),
+                .Side = RequireSide(modEntry, "Side"),
+                .Sha512 = RequireHash(modEntry, "Sha512", 128),
+                .Sha1 = RequireHash(modEntry, "Sha1", 40),
+                .Size = RequireInteger(modEntry, "Size", 0, 2147483648L),
+                .MetadataComplete = RequireBoolean(modEntry, "MetadataComplete"),
+                .HasUnresolvedNestedMods = RequireBoolean(modEntry, "HasUnresolvedNestedMods")
             }
-            For Each id In RequireArray(core("ProvidedIds"), 256) : item.ProvidedIds.Add(TokenString(id, 256)) : Next
-            For Each id In RequireArray(core("DeclaredIds"), 256) : item.DeclaredIds.Add(TokenString(id, 256)) : Next
-            item.ProvidedVersions = ReadDictionary(core("ProvidedVersions"), 256, 256, 256)
-            item.ProvidedSides = ReadDictionary(core("ProvidedSides"), 256, 256, 16)
+            For Each id In RequireArray(modEntry("ProvidedIds"), 256) : item.ProvidedIds.Add(TokenString(id, 256)) : Next
+            For Each id In RequireArray(modEntry("DeclaredIds"), 256) : item.DeclaredIds.Add(TokenString(id, 256)) : Next
+            item.ProvidedVersions = ReadDictionary(modEntry("ProvidedVersions"), 256, 256, 256)
+            item.ProvidedSides = ReadDictionary(modEntry("ProvidedSides"), 256, 256, 16)
             For Each value In item.ProvidedSides.Values
                 If Not {"client", "server", "both", "unknown"}.Contains(value) Then Throw New InvalidDataException("未知模组环境。")
             Next
-            For Each kind In RequireArray(core("MetadataKinds"), 16) : item.MetadataKinds.Add(TokenString(kind, 80)) : Next
-            For Each dependencyToken In RequireArray(core("Dependencies"), 512)
+            For Each kind In RequireArray(modEntry("MetadataKinds"), 16) : item.MetadataKinds.Add(TokenString(kind, 80)) : Next
+            For Each dependencyToken In RequireArray(modEntry("Dependencies"), 512)
                 Dim dependency = TryCast(dependencyToken, JObject)
                 RequireFields(dependency, "Id", "VersionRange", "Required", "Incompatible", "Side", "OwnerId", "OwnerSide", "Syntax", "Complex", "Soft")
                 item.Dependencies.Add(New EnvironmentDependency() With {
