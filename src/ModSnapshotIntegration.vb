@@ -7,11 +7,11 @@ Public Module ModSnapshotIntegration
         Dim InstanceMods = IO.Path.Combine(OperationKey(Root), "mods")
         If String.IsNullOrWhiteSpace(FilePath) Then Throw New IO.InvalidDataException("Mod 路径为空。")
         If Not IO.Path.IsPathRooted(FilePath) Then Throw New IO.InvalidDataException("Mod 路径必须是绝对路径。")
-        Dim Root2 = IO.Path.GetPathRoot(FilePath)
+        Dim FilePathRoot = IO.Path.GetPathRoot(FilePath)
         ' The drive root is cut off first so the colon in "C:" is not flagged. Checking raw
         ' segments also rejects "." and ".." (they end in "."), before GetFullPath can resolve
         ' them away.
-        Dim Segments = FilePath.Substring(Root2.Length).Split(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
+        Dim Segments = FilePath.Substring(FilePathRoot.Length).Split(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
         For Each Segment In Segments
             If Segment.EndsWith(".", StringComparison.Ordinal) OrElse
                Segment.EndsWith(" ", StringComparison.Ordinal) OrElse
@@ -152,22 +152,22 @@ Public Module ModSnapshotIntegration
 
     Public Function SnapshotOperation(Root As String) As IDisposable
         Dim Key = OperationKey(Root)
-        Dim Thread = Threading.Thread.CurrentThread.ManagedThreadId
+        Dim ThreadId = Threading.Thread.CurrentThread.ManagedThreadId
         SyncLock OperationGate
             Dim Current As OperationState = Nothing
             If Operations.TryGetValue(Key, Current) Then
                 ' The lock is re-entrant only for the same thread. Another thread fails at once
                 ' instead of waiting.
-                If Current.Owner <> Thread Then Throw New InvalidOperationException("该实例正在备份、恢复或修改，请完成后再试。")
+                If Current.Owner <> ThreadId Then Throw New InvalidOperationException("该实例正在备份、恢复或修改，请完成后再试。")
                 ' Nested calls only raise Depth. The entry is removed when the last lease is
                 ' disposed, for example after two calls and two disposals.
                 Current.Depth += 1
-                Return New OperationLease(Key, Thread)
+                Return New OperationLease(Key, ThreadId)
             End If
             ' The game check runs only on first entry, and while OperationGate is held.
             If Not SnapshotGameGuard(Root) Then Throw New InvalidOperationException("Minecraft、Java 或版本安装正在运行，或无法确认状态。请关闭游戏并等待任务结束后再试。")
-            Operations.Add(Key, New OperationState With {.Owner = Thread, .Depth = 1})
-            Return New OperationLease(Key, Thread)
+            Operations.Add(Key, New OperationState With {.Owner = ThreadId, .Depth = 1})
+            Return New OperationLease(Key, ThreadId)
         End SyncLock
     End Function
 
