@@ -146,8 +146,7 @@ Public Module ModSnapshotIntegration
     Private Function OperationKey(Root As String) As String
         If String.IsNullOrWhiteSpace(Root) Then Throw New IO.InvalidDataException("未选择 Minecraft 实例。")
         ' Trailing separators are trimmed so "C:\Game\" and "C:\Game" share one key.
-        Dim Full = IO.Path.GetFullPath(Root).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
-        Return Full
+        Return IO.Path.GetFullPath(Root).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
     End Function
 
     Public Function SnapshotOperation(Root As String) As IDisposable
@@ -190,8 +189,7 @@ Public Module ModSnapshotIntegration
             If Not IO.Directory.Exists(OperationKey(Root)) Then Return False
             If HasRunningMinecraft Then Return False
             If McLaunchLoader.State = LoadState.Loading Then Return False
-            Dim InstallLock = McInstanceLock.HasInstallWorkers
-            If InstallLock Then Return False
+            If McInstanceLock.HasInstallWorkers Then Return False
             ' Any java or javaw process on the machine blocks the operation, not just this
             ' instance's.
             For Each ProcessName In {"java", "javaw"}
