@@ -193,10 +193,10 @@ Public Module ModSnapshots
         Dim storage = SnapshotStoragePath(root), pending = SafeChild(storage, "pending-" & manifest.Id)
         Directory.CreateDirectory(pending)
         Try
-            Dim free = New DriveInfo(Path.GetPathRoot(storage))
+            Dim drive = New DriveInfo(Path.GetPathRoot(storage))
             ' A 16 MiB margin is required on top of the payload: 100 MiB of files needs 116 MiB
             ' free. The check is skipped when the drive is not ready.
-            If free.IsReady AndAlso free.AvailableFreeSpace < manifest.TotalBytes + 16 * 1024 * 1024 Then Throw New IOException("磁盘剩余空间不足，无法完整备份。原操作已停止。")
+            If drive.IsReady AndAlso drive.AvailableFreeSpace < manifest.TotalBytes + 16 * 1024 * 1024 Then Throw New IOException("磁盘剩余空间不足，无法完整备份。原操作已停止。")
             Dim payload = SafeChild(pending, "payload")
             Directory.CreateDirectory(payload)
             For Each dir As String In manifest.Directories
@@ -274,8 +274,8 @@ Public Module ModSnapshots
 
     Private Function ReadManifest(root As String, id As String) As SnapshotManifest
         If id Is Nothing OrElse Not IdPattern.IsMatch(id) Then Throw New ArgumentException("快照编号无效。")
-        Dim storage = SafeChild(SnapshotStoragePath(root), id)
-        Dim fullPath = SafeChild(storage, "manifest.json")
+        Dim snapshotFolder = SafeChild(SnapshotStoragePath(root), id)
+        Dim fullPath = SafeChild(snapshotFolder, "manifest.json")
         ' The size cap is checked before the file is read into memory.
         If New FileInfo(fullPath).Length > 32 * 1024 * 1024 Then Throw New InvalidDataException("快照清单过大。")
         Dim manifest = JsonConvert.DeserializeObject(Of SnapshotManifest)(File.ReadAllText(fullPath, Utf8), New JsonSerializerSettings With {.TypeNameHandling = TypeNameHandling.None, .MaxDepth = 20})
@@ -288,14 +288,14 @@ Public Module ModSnapshots
             If Not IsDirectoryRelative(dir) OrElse Not paths.Add(dir) Then Throw New InvalidDataException("快照目录清单无效。")
             ' SafeChild is called only for its validation, which throws on a bad path; the result
             ' is discarded.
-            SafeChild(storage, "payload/" & dir)
+            SafeChild(snapshotFolder, "payload/" & dir)
         Next
         Dim directories As New HashSet(Of String)(manifest.Directories, StringComparer.OrdinalIgnoreCase)
         Dim total As Long = 0
         For Each item In manifest.Files
             ' The hash must be 64 lowercase hex characters, the same form FileHash produces.
             If item Is Nothing OrElse item.Length < 0 OrElse item.Sha256 Is Nothing OrElse Not Regex.IsMatch(item.Sha256, "^[a-f0-9]{64}$") OrElse Not IsFileRelative(item.RelativePath) OrElse Not paths.Add(item.RelativePath) Then Throw New InvalidDataException("快照文件清单无效。")
-            SafeChild(storage, "payload/" & item.RelativePath)
+            SafeChild(snapshotFolder, "payload/" & item.RelativePath)
             Dim parent = item.RelativePath.LastIndexOf("/"c)
             ' Every file's parent directory must be listed, so staging can recreate the whole
             ' tree.
@@ -396,9 +396,9 @@ Public Module ModSnapshots
     Private Sub CheckPendingRestore(root As String)
         For Each transaction In Directory.GetDirectories(SnapshotStoragePath(root), "restore-*")
             RejectReparse(transaction)
-            Dim receipt = SafeChild(transaction, "recovery.json")
-            If File.Exists(receipt) Then
-                Dim status = JObject.Parse(File.ReadAllText(receipt, Utf8)).Value(Of String)("status")
+            Dim journal = SafeChild(transaction, "recovery.json")
+            If File.Exists(journal) Then
+                Dim status = JObject.Parse(File.ReadAllText(journal, Utf8)).Value(Of String)("status")
                 If status <> "completed" AndAlso status <> "rolled_back" Then Throw New IOException("检测到未完成的恢复。原文件和恢复记录保留在：" & transaction & "。请先处理该恢复记录。")
             End If
         Next
