@@ -217,21 +217,21 @@ Public Class PageInstanceGallery
         AutomationProperties.SetName(tile, entry.Item.FileName)
         tile.ToolTip = entry.Item.FileName & If(entry.Failed, vbCrLf & "暂时无法预览，可尝试打开原图。", "")
 
-        Dim image As New Grid
-        image.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(99)})
-        image.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(1, GridUnitType.Star)})
+        Dim layout As New Grid
+        layout.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(99)})
+        layout.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(1, GridUnitType.Star)})
         If entry.Image IsNot Nothing Then
-            image.Children.Add(New System.Windows.Controls.Image With {.Source = entry.Image, .Stretch = Media.Stretch.Uniform, .Margin = New Thickness(2)})
+            layout.Children.Add(New System.Windows.Controls.Image With {.Source = entry.Image, .Stretch = Media.Stretch.Uniform, .Margin = New Thickness(2)})
         Else
-            image.Children.Add(New TextBlock With {.Text = "无法预览", .HorizontalAlignment = HorizontalAlignment.Center, .VerticalAlignment = VerticalAlignment.Center, .Opacity = 0.55})
+            layout.Children.Add(New TextBlock With {.Text = "无法预览", .HorizontalAlignment = HorizontalAlignment.Center, .VerticalAlignment = VerticalAlignment.Center, .Opacity = 0.55})
         End If
         If entry.Item.IsFavorite Then
-            image.Children.Add(New TextBlock With {.Text = "★", .HorizontalAlignment = HorizontalAlignment.Right, .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(3), .FontSize = 18, .Foreground = New Media.SolidColorBrush(Media.Color.FromRgb(241, 198, 102))})
+            layout.Children.Add(New TextBlock With {.Text = "★", .HorizontalAlignment = HorizontalAlignment.Right, .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(3), .FontSize = 18, .Foreground = New Media.SolidColorBrush(Media.Color.FromRgb(241, 198, 102))})
         End If
         Dim nameText As New TextBlock With {.Text = entry.Item.FileName, .TextTrimming = TextTrimming.CharacterEllipsis, .FontSize = 11, .Margin = New Thickness(5, 5, 5, 0), .VerticalAlignment = VerticalAlignment.Center}
         Grid.SetRow(nameText, 1)
-        image.Children.Add(nameText)
-        tile.Child = image
+        layout.Children.Add(nameText)
+        tile.Child = layout
         AddHandler tile.MouseLeftButtonUp, Sub(sender, e)
                                                ' Focusing the tile lets Enter and Space work on it
                                                ' afterward.
