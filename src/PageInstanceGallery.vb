@@ -174,13 +174,13 @@ Public Class PageInstanceGallery
     ''' requested at size 224.
     ''' </summary>
     Private Shared Function ReadPage(root As String, days As Integer, favoritesOnly As Boolean, index As Integer, token As CancellationToken) As LoadResult
-        Dim page = ModScreenshotGallery.GalleryList(root, days, favoritesOnly, index * 60, 60, token)
+        Dim page = ModScreenshotGallery.GalleryList(root, days, favoritesOnly, index * GalleryPageSize, GalleryPageSize, token)
         ' A page index past the end, for example after unfavoriting the last item on the last
         ' page, is clamped to the last page. With 120 items and index 2, the offset 120 is out of
         ' range, so the index becomes 119 \ 60 = 1.
-        If page.TotalCount > 0 AndAlso index * 60 >= page.TotalCount Then
-            index = (page.TotalCount - 1) \ 60
-            page = ModScreenshotGallery.GalleryList(root, days, favoritesOnly, index * 60, 60, token)
+        If page.TotalCount > 0 AndAlso index * GalleryPageSize >= page.TotalCount Then
+            index = (page.TotalCount - 1) \ GalleryPageSize
+            page = ModScreenshotGallery.GalleryList(root, days, favoritesOnly, index * GalleryPageSize, GalleryPageSize, token)
         End If
         ' An empty result always reports page 0.
         If page.TotalCount = 0 Then index = 0
@@ -274,7 +274,7 @@ Public Class PageInstanceGallery
         BtnPrevious.IsEnabled = Not IsLoading AndAlso PageIndex > 0
         ' Enabled only while a later page holds items. With 120 items on page index 1, 2 × 60 =
         ' 120 is not below 120, so the button is disabled.
-        BtnNext.IsEnabled = Not IsLoading AndAlso (PageIndex + 1) * 60 < TotalCount
+        BtnNext.IsEnabled = Not IsLoading AndAlso (PageIndex + 1) * GalleryPageSize < TotalCount
         ' Ceiling division gives the page count. For example, 61 items give (61 + 59) \ 60 = 2
         ' pages.
         LabPage.Text = If(TotalCount = 0, "0 / 0", $"{PageIndex + 1} / {(TotalCount + 59) \ 60}")
@@ -299,7 +299,7 @@ Public Class PageInstanceGallery
     End Sub
 
     Private Sub NextClicked() Handles BtnNext.Click
-        If IsLoading OrElse (PageIndex + 1) * 60 >= TotalCount Then Return
+        If IsLoading OrElse (PageIndex + 1) * GalleryPageSize >= TotalCount Then Return
         PageIndex += 1
         LoadPage(False)
     End Sub
