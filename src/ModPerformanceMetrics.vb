@@ -66,7 +66,7 @@ Public Module ModPerformanceMetrics
                     .LastUpdatedUtc = startedUtc,
                     .PlanId = Limit(planId, 80),
                     .PlanName = Limit(planName, 120),
-                    .PresetReceiptId = Limit(presetReceiptId, RetainedSessions),
+                    .PresetReceiptId = Limit(presetReceiptId, 100),
                     .OptionsSha256 = canonicalOptionsSha256,
                     .LogicalProcessorCount = Math.Max(1, Environment.ProcessorCount)
                 }
@@ -188,7 +188,7 @@ Public Module ModPerformanceMetrics
                     ' previous reading.
                     If handle.ReadyTimestamp.HasValue AndAlso ElapsedSeconds(handle.LastReadingTimestamp, finalTimestamp) >= 0.2 Then SampleCore(handle, finalTimestamp)
                 Catch ex As Exception
-                    handle.Record.CollectionWarning = Limit(ex.Message, RetainedSamples)
+                    handle.Record.CollectionWarning = Limit(ex.Message, 240)
                 End Try
                 handle.Ended = True
                 handle.Record.Status = status
@@ -331,7 +331,7 @@ Public Module ModPerformanceMetrics
     End Sub
 
     Private Sub NoteFailure(handle As PerformanceSessionHandle, ex As Exception)
-        handle.Record.CollectionWarning = Limit(ex.Message, RetainedSamples)
+        handle.Record.CollectionWarning = Limit(ex.Message, 240)
         handle.Record.LastUpdatedUtc = UtcNow()
         ' Save errors are swallowed here so a sampling failure never throws to the caller.
         Try : Save(handle) : Catch : End Try
