@@ -45,7 +45,7 @@ Public Module ModSchematicTexturedPreview
         Dim builders As Dictionary(Of String, MeshGeometry3D)
         Dim pickBuilders As Dictionary(Of String, SchematicPickMesh)
         Dim materials As Dictionary(Of String, Material)
-        Dim colorKeys As HashSet(Of String)
+        Dim alphaKeys As HashSet(Of String)
         Dim bounds = Rect3D.Empty
         ' Regions are validated and copied under the lock, with Blocks cloned and Palette copied,
         ' so everything after it works on this snapshot.
@@ -169,23 +169,23 @@ Public Module ModSchematicTexturedPreview
             modeledBlocks.Add(item.Key, item)
         Next
         previewBlocks = modeledBlocks
-        Dim findVisibleFaces As Long
+        Dim visibleFaceCount As Long
         For Each block In previewBlocks.Values
             token.ThrowIfCancellationRequested()
-            findVisibleFaces += block.Baked.Faces.LongCount(Function(face) Not Occluded(previewBlocks, block, face))
-            If findVisibleFaces > FaceLimit Then Exit For
+            visibleFaceCount += block.Baked.Faces.LongCount(Function(face) Not Occluded(previewBlocks, block, face))
+            If visibleFaceCount > FaceLimit Then Exit For
         Next
         ' This cut counts every model face, not only visible ones, so the kept blocks cannot
         ' exceed FaceLimit faces. Dropping blocks can uncover faces on kept neighbours, because
         ' culling below runs again against the reduced set.
-        If findVisibleFaces > FaceLimit Then
+        If visibleFaceCount > FaceLimit Then
             Dim reducedBlocks As New Dictionary(Of BlockKey, PreviewBlock)()
             Dim keptFaces As Long
-            For Each add In previewBlocks.Values.OrderBy(Function(block) block.Key.Y).ThenBy(Function(block) block.Key.Z).ThenBy(Function(block) block.Key.X)
+            For Each candidate In previewBlocks.Values.OrderBy(Function(block) block.Key.Y).ThenBy(Function(block) block.Key.Z).ThenBy(Function(block) block.Key.X)
                 token.ThrowIfCancellationRequested()
-                If keptFaces + add.Baked.Faces.Count > FaceLimit Then Exit For
-                keptFaces += add.Baked.Faces.Count
-                reducedBlocks.Add(add.Key, add)
+                If keptFaces + candidate.Baked.Faces.Count > FaceLimit Then Exit For
+                keptFaces += candidate.Baked.Faces.Count
+                reducedBlocks.Add(candidate.Key, candidate)
             Next
             previewBlocks = reducedBlocks
             result.Truncated = True
@@ -194,7 +194,7 @@ Public Module ModSchematicTexturedPreview
         builders = New Dictionary(Of String, MeshGeometry3D)(StringComparer.Ordinal)
         pickBuilders = New Dictionary(Of String, SchematicPickMesh)(StringComparer.Ordinal)
         materials = New Dictionary(Of String, Material)(StringComparer.Ordinal)
-        colorKeys = New HashSet(Of String)(StringComparer.Ordinal)
+        alphaKeys = New HashSet(Of String)(StringComparer.Ordinal)
         '按最终剔除后的可见面添加几何，并在构建模型前保持整层预算
         For Each block In previewBlocks.Values.OrderBy(Function(item) item.Key.Y).ThenBy(Function(item) item.Key.Z).ThenBy(Function(item) item.Key.X)
             token.ThrowIfCancellationRequested()
@@ -215,12 +215,12 @@ Public Module ModSchematicTexturedPreview
                 Dim texture = block.Textures(faceIndex)
                 ' Geometry is grouped by texture and shading. Unshaded faces use EmissiveMaterial,
                 ' so scene lights do not darken them. Each key owns one mesh and one pick mesh.
-                Dim gradingKey = texture.Key & If(source.Shade, "|lit", "|unlit")
+                Dim meshKey = texture.Key & If(source.Shade, "|lit", "|unlit")
                 Dim builder As MeshGeometry3D = Nothing
-                If Not builders.TryGetValue(gradingKey, builder) Then
+                If Not builders.TryGetValue(meshKey, builder) Then
                     builder = New MeshGeometry3D()
-                    builders.Add(gradingKey, builder)
-                    pickBuilders.Add(gradingKey, New SchematicPickMesh())
+                    builders.Add(meshKey, builder)
+                    pickBuilders.Add(meshKey, New SchematicPickMesh())
                     ' An absolute 0..1 viewport with tiling maps face UVs directly onto the
                     ' texture and repeats it outside that range. Nearest-neighbour scaling keeps
                     ' texels as hard squares.
@@ -231,11 +231,11 @@ Public Module ModSchematicTexturedPreview
                     brush.Freeze()
                     Dim material As Material = If(source.Shade, CType(New DiffuseMaterial(brush), Material), New EmissiveMaterial(brush))
                     material.Freeze()
-                    materials.Add(gradingKey, material)
-                    If texture.HasAlpha Then colorKeys.Add(gradingKey)
+                    materials.Add(meshKey, material)
+                    If texture.HasAlpha Then alphaKeys.Add(meshKey)
                 End If
                 AppendFace(builder, source, block.Key, bounds)
-                pickBuilders(gradingKey).AddFace(block.Reference)
+                pickBuilders(meshKey).AddFace(block.Reference)
                 result.Faces += 1
                 blockDrawn = True
             Next
@@ -270,7 +270,7 @@ Public Module ModSchematicTexturedPreview
         End If
         Dim group As New Model3DGroup()
         ' 先绘制完全不透明的面，再绘制含透明或半透明像素的面，避免叠层深度抖动
-        For Each item In builders.OrderBy(Function(pair) If(colorKeys.Contains(pair.Key), 1, 0))
+        For Each item In builders.OrderBy(Function(pair) If(alphaKeys.Contains(pair.Key), 1, 0))
             item.Value.Freeze()
             pickBuilders(item.Key).Seal()
             result.PickMeshes.Add(item.Value, pickBuilders(item.Key))
