@@ -192,7 +192,7 @@ Public Class SchematicModelResolver
         For Each item In raw
             Dim entry = AsObject(item)
             RejectFields(entry, "loader", "type", "transform", "transformation")
-            Dim value0 As New Choice With {
+            Dim choice As New Choice With {
                 .Model = ResourceId(Text(entry("model"))),
                 .X = RotationValue(entry("x")),
                 .Y = RotationValue(entry("y")),
@@ -200,11 +200,11 @@ Public Class SchematicModelResolver
                 .UvLock = BooleanValue(entry("uvlock"), False),
                 .Weight = IntegerValue(entry("weight"), 1)
                 }
-            If value0.Weight < 1 OrElse value0.Weight > 1000000 Then Throw New InvalidDataException("变体权重无效。")
+            If choice.Weight < 1 OrElse choice.Weight > 1000000 Then Throw New InvalidDataException("变体权重无效。")
             ' The key leaves out the weight, so choices that differ only in weight share one baked
             ' geometry entry.
-            value0.Key = value0.Model & ":" & value0.X & ":" & value0.Y & ":" & value0.Z & ":" & value0.UvLock
-            result.Add(value0)
+            choice.Key = choice.Model & ":" & choice.X & ":" & choice.Y & ":" & choice.Z & ":" & choice.UvLock
+            result.Add(choice)
         Next
         If result.Count = 0 Then Throw New InvalidDataException("变体模型列表为空。")
         Return result
@@ -496,9 +496,9 @@ Public Class SchematicModelResolver
         ' The throwing UTF-8 decoder turns bad bytes into a DecoderFallbackException. That is an
         ' ArgumentException, so Resolve records it as a failure. A leading BOM character is
         ' removed by hand.
-        Dim text0 = New System.Text.UTF8Encoding(False, True).GetString(data).TrimStart(ChrW(&HFEFF))
+        Dim jsonText = New System.Text.UTF8Encoding(False, True).GetString(data).TrimStart(ChrW(&HFEFF))
         Dim tokens = 0
-        Using source As New StringReader(text0)
+        Using source As New StringReader(jsonText)
             Using preflight As New JsonTextReader(source) With {.MaxDepth = 32, .DateParseHandling = DateParseHandling.None}
                 ' A streaming preflight counts tokens and string lengths first, so oversized
                 ' documents are rejected before a JObject tree is built. MaxDepth 32 makes deeper
@@ -512,7 +512,7 @@ Public Class SchematicModelResolver
             End Using
         End Using
         token.ThrowIfCancellationRequested()
-        Using input As New StringReader(text0)
+        Using input As New StringReader(jsonText)
             Using reader As New JsonTextReader(input) With {.MaxDepth = 32, .DateParseHandling = DateParseHandling.None}
                 Dim value = JObject.Load(reader, New JsonLoadSettings With {.DuplicatePropertyNameHandling = DuplicatePropertyNameHandling.Error})
                 If reader.Read() Then Throw New InvalidDataException("JSON 含额外内容。")
@@ -568,9 +568,9 @@ Public Class SchematicModelResolver
 
     Private Shared Function Number(value As JToken, minimum As Double, maximum As Double) As Double
         If value Is Nothing OrElse (value.Type <> JTokenType.Integer AndAlso value.Type <> JTokenType.Float) Then Throw New InvalidDataException("需要模型数值。")
-        Dim number0 = value.Value(Of Double)()
-        If Double.IsNaN(number0) OrElse Double.IsInfinity(number0) OrElse number0 < minimum OrElse number0 > maximum Then Throw New InvalidDataException("模型数值超过范围。")
-        Return number0
+        Dim result = value.Value(Of Double)()
+        If Double.IsNaN(result) OrElse Double.IsInfinity(result) OrElse result < minimum OrElse result > maximum Then Throw New InvalidDataException("模型数值超过范围。")
+        Return result
     End Function
 
     Private Shared Function IntegerValue(value As JToken, fallback As Integer) As Integer
