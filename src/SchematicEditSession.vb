@@ -390,7 +390,7 @@ Public Class SchematicEditSession
             afterPalettes.Add(New List(Of String)(afterPalette))
         Next
 
-        Dim beforeRegions As List(Of SchematicRegion) = Nothing
+        Dim afterRegions As List(Of SchematicRegion) = Nothing
         If entry.RemovedRegion IsNot Nothing Then
             Dim beforeSet = If(forward, entry.BeforeRegions, entry.AfterRegions)
             Dim afterSet = If(forward, entry.AfterRegions, entry.BeforeRegions)
@@ -401,7 +401,7 @@ Public Class SchematicEditSession
             ' On undo the region returns at its old offset, so the combined bounds are checked
             ' again against where the other regions are now.
             If Not forward Then ValidatePosition(entry.RemovedRegion, {entry.RemovedRegion.OffsetX, entry.RemovedRegion.OffsetY, entry.RemovedRegion.OffsetZ})
-            beforeRegions = New List(Of SchematicRegion)(afterSet)
+            afterRegions = New List(Of SchematicRegion)(afterSet)
         End If
         Dim afterOffset As Integer() = Nothing
         If entry.MovedRegion IsNot Nothing Then
@@ -427,7 +427,7 @@ Public Class SchematicEditSession
             entry.MovedRegion.OffsetY = afterOffset(1)
             entry.MovedRegion.OffsetZ = afterOffset(2)
         End If
-        If beforeRegions IsNot Nothing Then Document.Regions = beforeRegions
+        If afterRegions IsNot Nothing Then Document.Regions = afterRegions
     End Sub
 
     Private Function ReadSelection(selection As IEnumerable(Of SchematicBlockRef), token As CancellationToken) As Dictionary(Of SchematicRegion, HashSet(Of Integer))
@@ -495,11 +495,11 @@ Public Class SchematicEditSession
             Dim size = ({region.Width, region.Height, region.Length})(axis)
             Dim max = min + size
             CheckedInteger(max - 1)
-            For Each value In Document.Regions
-                If value Is region Then Continue For
-                Dim otherMin = CLng(({value.OffsetX, value.OffsetY, value.OffsetZ})(axis))
+            For Each other In Document.Regions
+                If other Is region Then Continue For
+                Dim otherMin = CLng(({other.OffsetX, other.OffsetY, other.OffsetZ})(axis))
                 min = Math.Min(min, otherMin)
-                max = Math.Max(max, otherMin + ({value.Width, value.Height, value.Length})(axis))
+                max = Math.Max(max, otherMin + ({other.Width, other.Height, other.Length})(axis))
             Next
             CheckedInteger(max - min)
         Next
