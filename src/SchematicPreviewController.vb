@@ -179,12 +179,12 @@ Public NotInheritable Class SchematicPreviewController
         Dim Aspect = If(Viewport.ActualWidth > 0 AndAlso Viewport.ActualHeight > 0, Viewport.ActualWidth / Viewport.ActualHeight, 4 / 3)
         ' Half of FieldOfView, in radians. The next line derives the half-angle on the other axis
         ' from the aspect ratio and keeps the narrower of the two.
-        Dim VerticalFov = CameraValue.FieldOfView * Math.PI / 360
-        Dim HorizontalFov = Math.Min(VerticalFov, Math.Atan(Math.Tan(VerticalFov) / Aspect))
+        Dim HalfFov = CameraValue.FieldOfView * Math.PI / 360
+        Dim NarrowHalfFov = Math.Min(HalfFov, Math.Atan(Math.Tan(HalfFov) / Aspect))
         ' At R / sin(half-angle), a sphere of radius R just touches the narrower edge. The result
         ' gets an 8% margin and a floor of 3. For R = 5 at 16:9, the half-angle is about 13.1°,
         ' giving 23.8.
-        Return Math.Max(3, Radius / Math.Sin(HorizontalFov) * 1.08)
+        Return Math.Max(3, Radius / Math.Sin(NarrowHalfFov) * 1.08)
     End Function
 
     Private Sub ViewportSizeChanged(sender As Object, e As SizeChangedEventArgs)
