@@ -309,15 +309,15 @@ Public Module ModSchematicPreview
         Dim hue = CDbl(h Mod 32UL) / 32 * 6.0, sat = If(((h >> 5) And 1UL) = 0UL, 0.42, 0.64), val = If(((h >> 6) And 1UL) = 0UL, 0.68, 0.86)
         ' This is HSV to RGB. For hue 0, saturation 0.42 and value 0.68, chroma is 0.2856 and m is
         ' 0.3944, giving (173, 101, 101).
-        Dim cc = val * sat, x = cc * (1 - Math.Abs(hue Mod 2 - 1)), m = val - cc
+        Dim chroma = val * sat, x = chroma * (1 - Math.Abs(hue Mod 2 - 1)), m = val - chroma
         Dim r = 0.0, g = 0.0, b = 0.0
         Select Case CInt(Math.Floor(hue))
-            Case 0 : r = cc : g = x
-            Case 1 : r = x : g = cc
-            Case 2 : g = cc : b = x
-            Case 3 : g = x : b = cc
-            Case 4 : r = x : b = cc
-            Case Else : r = cc : b = x
+            Case 0 : r = chroma : g = x
+            Case 1 : r = x : g = chroma
+            Case 2 : g = chroma : b = x
+            Case 3 : g = x : b = chroma
+            Case 4 : r = x : b = chroma
+            Case Else : r = chroma : b = x
         End Select
         Return Color.FromRgb(CByte(Math.Round((r + m) * 255)), CByte(Math.Round((g + m) * 255)), CByte(Math.Round((b + m) * 255)))
     End Function
