@@ -532,10 +532,10 @@ Public Class PageInstanceSchematics
             LabStatus.Text = "已有两个实例保留了未保存草稿。请先返回这些实例，另存副本或重新载入原文件后，再打开新的投影。"
             Exit Sub
         End If
-        Dim openedInstance = CurrentRoot, request = Generation, instance = CurrentInstance, cancellation = BeginWork("正在读取投影并构建预览…")
+        Dim root = CurrentRoot, request = Generation, instance = CurrentInstance, cancellation = BeginWork("正在读取投影并构建预览…")
         Try
             Dim pair = Await Task.Run(Function()
-                                          Dim document = SchematicLibraryRead(openedInstance, relativePath, cancellation.Token)
+                                          Dim document = SchematicLibraryRead(root, relativePath, cancellation.Token)
                                           Return Tuple.Create(document, BuildView(document.Document, Nothing, Nothing,
                                                                                   instance, cancellation.Token))
                                       End Function)
@@ -743,14 +743,14 @@ Public Class PageInstanceSchematics
 
     Private Async Sub SaveClicked() Handles BtnSaveCopy.Click
         If IsWorking OrElse Opened Is Nothing OrElse Not IsCurrent() Then Exit Sub
-        Dim instance = CurrentRoot, request = Generation, openedDocument = Opened, saveName = TextSaveName.Text.Trim()
+        Dim root = CurrentRoot, request = Generation, openedDocument = Opened, saveName = TextSaveName.Text.Trim()
         ' Metadata from the text boxes is written directly into the opened document before the
         ' copy is saved.
         openedDocument.Document.Name = TextName.Text : openedDocument.Document.Author = TextAuthor.Text
         openedDocument.Document.Description = TextDescription.Text
         Dim cancellation = BeginWork("正在校验并另存编辑副本…"), entry As SchematicLibraryEntry = Nothing
         Try
-            entry = Await Task.Run(Function() SchematicLibrarySaveCopy(instance, openedDocument.Document,
+            entry = Await Task.Run(Function() SchematicLibrarySaveCopy(root, openedDocument.Document,
                                                                        openedDocument.Entry.RelativePath,
                                                                        openedDocument.Sha256, saveName, cancellation.Token))
             If Not IsCurrent(request) Then Exit Sub
@@ -770,15 +770,15 @@ Public Class PageInstanceSchematics
 
     Private Async Sub ImportClicked() Handles BtnImport.Click
         If IsWorking OrElse Not IsCurrent() Then Exit Sub
-        Dim request = Generation, instance = CurrentRoot,
+        Dim request = Generation, root = CurrentRoot,
             path = Dialogs.SelectFile("选择投影文件", False, Nothing,
                                       New (String(), String)() {(New String() {"litematic", "schem"}, "投影文件")}).FirstOrDefault()
         ' The page is checked again after the file dialog, since the instance or work state can
         ' change while it is open.
-        If String.IsNullOrEmpty(path) OrElse IsWorking OrElse Not IsCurrent(request) OrElse CurrentRoot <> instance Then Exit Sub
+        If String.IsNullOrEmpty(path) OrElse IsWorking OrElse Not IsCurrent(request) OrElse CurrentRoot <> root Then Exit Sub
         Dim cancellation = BeginWork("正在验证并导入投影文件…")
         Try
-            Dim entry = Await Task.Run(Function() SchematicLibraryImport(instance, path, Nothing, cancellation.Token))
+            Dim entry = Await Task.Run(Function() SchematicLibraryImport(root, path, Nothing, cancellation.Token))
             If IsCurrent(request) Then LabStatus.Text = "已导入：" & entry.RelativePath
         Catch ex As OperationCanceledException
             LabStatus.Text = "导入已取消。"
@@ -794,7 +794,7 @@ Public Class PageInstanceSchematics
 
     Private Async Sub ExportClicked() Handles BtnExport.Click
         If IsWorking OrElse Opened Is Nothing OrElse Not IsCurrent() Then Exit Sub
-        Dim request = Generation, instance = CurrentRoot, document = Opened,
+        Dim request = Generation, root = CurrentRoot, document = Opened,
             extension = IO.Path.GetExtension(document.Entry.Name).TrimStart("."c),
             path = Dialogs.SaveFile("导出原投影（选择新文件名）", document.Entry.Name, Nothing,
                                     New (String, String)() {(extension, "投影文件")})
@@ -803,7 +803,7 @@ Public Class PageInstanceSchematics
         If String.IsNullOrEmpty(path) OrElse IsWorking OrElse Not IsCurrent(request) OrElse Not ReferenceEquals(Opened, document) Then Exit Sub
         Dim cancellation = BeginWork("正在校验并导出原投影…")
         Try
-            Await Task.Run(Function() SchematicLibraryExport(instance, document.Entry.RelativePath, path,
+            Await Task.Run(Function() SchematicLibraryExport(root, document.Entry.RelativePath, path,
                                                              document.Sha256, cancellation.Token))
             If IsCurrent(request) Then LabStatus.Text = "原投影已导出。若需要包含编辑，请使用另存编辑副本。"
         Catch ex As OperationCanceledException
@@ -841,11 +841,11 @@ Public Class PageInstanceSchematics
             End If
         End If
         ' Pages hold 100 entries, so page index 2 starts at offset 200.
-        Dim request As Integer = Generation, instance = CurrentRoot, search = TextSearch.Text, offset = PageIndex * 100
-        LabInstance.Text = current.Name : LabInstance.ToolTip = instance
+        Dim request As Integer = Generation, root = CurrentRoot, search = TextSearch.Text, offset = PageIndex * 100
+        LabInstance.Text = current.Name : LabInstance.ToolTip = root
         Dim cancellation = BeginWork("正在读取投影文件库…")
         Try
-            Dim libraryPage = Await Task.Run(Function() SchematicLibraryList(instance, search, offset, 100, cancellation.Token))
+            Dim libraryPage = Await Task.Run(Function() SchematicLibraryList(root, search, offset, 100, cancellation.Token))
             If Not IsCurrent(request) Then Exit Sub
             PanFiles.Children.Clear() : HasMore = libraryPage.HasMore
             For Each entry In libraryPage.Items
