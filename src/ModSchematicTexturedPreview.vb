@@ -65,14 +65,14 @@ Public Module ModSchematicTexturedPreview
                 ' under 8,000,000. That keeps the Integer block index in the sampling loop from
                 ' overflowing.
                 If source.Width <= 0 OrElse source.Height <= 0 OrElse source.Length <= 0 OrElse _
-                   source.Width > 8000000 OrElse source.Height > 8000000 OrElse source.Length > 8000000 OrElse _
-                   CLng(source.Width) * CLng(source.Height) > 8000000L Then _
+                   source.Width > SchematicMaxCells OrElse source.Height > SchematicMaxCells OrElse source.Length > SchematicMaxCells OrElse _
+                   CLng(source.Width) * CLng(source.Height) > SchematicMaxCells Then _
                     Throw New InvalidDataException("区域尺寸无效。")
                 Dim blockCount = CLng(source.Width) * CLng(source.Height) * source.Length
                 totalBlocks += blockCount
                 ' The total also counts regions that the layer check below skips, because
                 ' validation runs before the skip.
-                If totalBlocks > 8000000L OrElse source.Blocks Is Nothing OrElse source.Blocks.Length <> blockCount OrElse _
+                If totalBlocks > SchematicMaxCells OrElse source.Blocks Is Nothing OrElse source.Blocks.Length <> blockCount OrElse _
                    source.Palette Is Nothing OrElse source.Palette.Count = 0 OrElse source.Palette.Count > 65536 Then _
                     Throw New InvalidDataException("区域数据超过限制或不完整。")
                 If layer IsNot Nothing AndAlso layer.Value >= source.Height Then
