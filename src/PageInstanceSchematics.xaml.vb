@@ -215,7 +215,7 @@ Public Class PageInstanceSchematics
 
     Private Sub FileClicked(sender As Object, e As MouseButtonEventArgs)
         If IsWorking OrElse Not IsCurrent() OrElse Not ConfirmDiscard() Then Exit Sub
-        Dim item = CType(sender, MyListItem).Tag, entry = CType(item, SchematicLibraryEntry)
+        Dim entry = CType(CType(sender, MyListItem).Tag, SchematicLibraryEntry)
         LoadDocument(entry.RelativePath)
     End Sub
 
@@ -841,11 +841,11 @@ Public Class PageInstanceSchematics
             End If
         End If
         ' Pages hold 100 entries, so page index 2 starts at offset 200.
-        Dim request As Integer = Generation, root = CurrentRoot, search = TextSearch.Text, offset = PageIndex * 100
+        Dim request As Integer = Generation, root = CurrentRoot, search = TextSearch.Text, offset = PageIndex * SchematicLibraryPageSize
         LabInstance.Text = current.Name : LabInstance.ToolTip = root
         Dim cancellation = BeginWork("正在读取投影文件库…")
         Try
-            Dim libraryPage = Await Task.Run(Function() SchematicLibraryList(root, search, offset, 100, cancellation.Token))
+            Dim libraryPage = Await Task.Run(Function() SchematicLibraryList(root, search, offset, SchematicLibraryPageSize, cancellation.Token))
             If Not IsCurrent(request) Then Exit Sub
             PanFiles.Children.Clear() : HasMore = libraryPage.HasMore
             For Each entry In libraryPage.Items
