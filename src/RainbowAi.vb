@@ -410,7 +410,7 @@ Partial Public Module RainbowAi
             Catch ex As Exception
                 Log(ex, "[AI] 读取彩虹之城 AI 偏好失败", Nothing, "出现错误")
                 ' A failed reset is only logged. The defaults are still returned.
-                Try : WriteConfigCore(Config) : Catch e2 As Exception : Log(e2, "[AI] 重置彩虹之城 AI 偏好失败", LogLevel.Trace, "出现错误") : End Try
+                Try : WriteConfigCore(Config) : Catch resetEx As Exception : Log(resetEx, "[AI] 重置彩虹之城 AI 偏好失败", LogLevel.Trace, "出现错误") : End Try
             End Try
             Return Config
 

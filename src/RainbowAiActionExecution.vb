@@ -92,14 +92,14 @@ Partial Public Module RainbowAi
                 }
             End If
             ' If any kept action is add_missing_mod, the whole list goes to the missing-mod path.
-            Dim Result2 = If(
+            Dim RepairResult = If(
                 RepairList.Any(Function(Item) Item.ActionType = "add_missing_mod"),
                 ApplyMissingModRepairs(RepairList, Result.RepairDownloads, Version, TargetProcessExited, Token),
                 ApplySafeCrashActions(RepairList, Version, TargetProcessExited, Token))
             If RejectedCount > 0 Then
-                Result2.Details.Add($"已拒绝 {RejectedCount} 项未出现在玩家确认清单中的新增操作。")
+                RepairResult.Details.Add($"已拒绝 {RejectedCount} 项未出现在玩家确认清单中的新增操作。")
             End If
-            Return Result2
+            Return RepairResult
         Catch ex As OperationCanceledException When Token.IsCancellationRequested
             Return New AiExecutionResult With {.Cancelled = True, .Summary = "自动修复已取消，未开始执行本地文件操作。"}
         Catch ex As OperationCanceledException

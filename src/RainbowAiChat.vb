@@ -40,7 +40,7 @@ Partial Public Module RainbowAi
             History.AppendLine()
             History.AppendLine(BuildCurrentVersionSnapshot())
 
-            Dim r = Await AiToolLoop.RunAsync(
+            Dim LoopResult = Await AiToolLoop.RunAsync(
                 History.ToString(),
                 Function(PromptValue, Cancel) StreamJsonCompletionAsync(ChatSystemPrompt(), PromptValue, Reasoning, Progress, Cancel),
                 Function(ToolName, Arguments, Cancel) AiWorkspaceTools.Execute(ToolName, Arguments, Root, Cancel),
@@ -48,15 +48,15 @@ Partial Public Module RainbowAi
                 Progress,
                 Token).ConfigureAwait(False)
 
-            Dim Result = ParseChatResult(r.FinalJson)
+            Dim Result = ParseChatResult(LoopResult.FinalJson)
             Result.TargetRoot = Root
             Result.TargetVersionPath = VersionPath
-            Result.ToolReadReceipts = r.ReadReceipts
-            Result.ToolCount = r.ToolCount
+            Result.ToolReadReceipts = LoopResult.ReadReceipts
+            Result.ToolCount = LoopResult.ToolCount
             ' The cap of 5 applies before the IsNew filter, so fewer than 5 actions may remain.
             Result.Actions = Result.Actions.Where(Function(Item) Item IsNot Nothing AndAlso AssistantActionTypes.Contains(Item.ActionType)).Take(5).ToList()
             Result.Actions = Result.Actions.Where(Function(Item) IsNew(Item, Root)).ToList()
-            StoreChatTurn(Root, VersionPath, Prompt, Result.Reply, r.Observations)
+            StoreChatTurn(Root, VersionPath, Prompt, Result.Reply, LoopResult.Observations)
             Return Result
         Catch ex As AiToolLoop.CancellationException When Token.IsCancellationRequested
             StoreChatTurn(Root, VersionPath, Prompt, "任务已取消，已保留完成的只读工具观测；尚未应用更改。", ex.PartialResult.Observations)

@@ -31,7 +31,7 @@ Partial Public Module RainbowAi
         Client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("text/event-stream"))
         Client.DefaultRequestHeaders.UserAgent.ParseAdd("RainbowCity-PCL/1.0")
         Client.DefaultRequestHeaders.TryAddWithoutValidation("X-Rainbow-Launcher-Version", RelayClientVersion)
-        Using _stream = Token.Register(AddressOf Client.CancelPendingRequests)
+        Using RequestCancellation = Token.Register(AddressOf Client.CancelPendingRequests)
             Using Request As New HttpRequestMessage(HttpMethod.Post, Endpoint)
                 Request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", AccessToken)
                 Request.Headers.TryAddWithoutValidation("Idempotency-Key", IdempotencyKey)

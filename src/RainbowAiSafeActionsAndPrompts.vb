@@ -293,28 +293,28 @@ Partial Public Module RainbowAi
     ''' counts as false.
     ''' </summary>
     Private Function ParseCrashResult(JsonText As String) As DeepSeekCrashResult
-        Dim Object_ = JObject.Parse(NormalizeJsonText(JsonText))
+        Dim Json = JObject.Parse(NormalizeJsonText(JsonText))
         Dim Result As New DeepSeekCrashResult() With {
-            .Title = CleanModelText(If(CStr(Object_("title")), "Minecraft 崩溃分析"), 160, False),
-            .Summary = CleanModelText(If(CStr(Object_("player_summary")), CStr(Object_("summary"))), 2400, True),
-            .Cause = CleanModelText(If(CStr(Object_("cause")), ""), 3000, True),
-            .Confidence = CleanModelText(If(CStr(Object_("confidence")), "low"), 32, False),
-            .Evidence = ReadStringList(Object_("evidence"), 6),
-            .ManualSteps = ReadStringList(Object_("manual_steps"), 6),
-            .FixActions = ReadActions(Object_("fix_actions"), 5)
+            .Title = CleanModelText(If(CStr(Json("title")), "Minecraft 崩溃分析"), 160, False),
+            .Summary = CleanModelText(If(CStr(Json("player_summary")), CStr(Json("summary"))), 2400, True),
+            .Cause = CleanModelText(If(CStr(Json("cause")), ""), 3000, True),
+            .Confidence = CleanModelText(If(CStr(Json("confidence")), "low"), 32, False),
+            .Evidence = ReadStringList(Json("evidence"), 6),
+            .ManualSteps = ReadStringList(Json("manual_steps"), 6),
+            .FixActions = ReadActions(Json("fix_actions"), 5)
         }
         Dim CanRepair As Boolean = False
         ' Both a JSON boolean true and the string "true" pass TryParse.
-        If Object_("can_auto_fix") IsNot Nothing Then Boolean.TryParse(Object_("can_auto_fix").ToString(), CanRepair)
+        If Json("can_auto_fix") IsNot Nothing Then Boolean.TryParse(Json("can_auto_fix").ToString(), CanRepair)
         If Not CanRepair Then Result.FixActions.Clear()
         Return Result
     End Function
 
     Private Function ParseChatResult(JsonText As String) As DeepSeekChatResult
-        Dim Object_ = JObject.Parse(NormalizeJsonText(JsonText))
+        Dim Json = JObject.Parse(NormalizeJsonText(JsonText))
         Return New DeepSeekChatResult() With {
-            .Reply = CleanModelText(If(CStr(Object_("reply")), "彩虹之城 AI 没有返回文本。"), 12000, True),
-            .Actions = ReadActions(Object_("actions"), 5)
+            .Reply = CleanModelText(If(CStr(Json("reply")), "彩虹之城 AI 没有返回文本。"), 12000, True),
+            .Actions = ReadActions(Json("actions"), 5)
         }
     End Function
 
