@@ -70,11 +70,11 @@ Partial Public Module RainbowAi
                                     ' Disposing the stream aborts the pending read, which may not
                                     ' honour the token.
                                     Try : ContentStream.Dispose() : Catch : End Try
-                                    Dim FaultedReadTask As Task = ReadLineTask
+                                    Dim AbandonedReadTask As Task = ReadLineTask
                                     ' After the stream is disposed, the abandoned read task may
                                     ' fault. Reading its exception here keeps it from going
                                     ' unobserved.
-                                    FaultedReadTask.ContinueWith(Sub(FaultedTask)
+                                    AbandonedReadTask.ContinueWith(Sub(FaultedTask)
                                                                      Dim Ignored = FaultedTask.Exception
                                                                  End Sub, CancellationToken.None, TaskContinuationOptions.NotOnRanToCompletion Or TaskContinuationOptions.NotOnCanceled Or TaskContinuationOptions.ExecuteSynchronously, TaskScheduler.Default)
                                     If RequestTimer.Elapsed >= RequestLimit Then Throw New TimeoutException("彩虹之城 AI 请求超过 4 分钟安全上限。")

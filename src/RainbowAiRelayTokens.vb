@@ -53,7 +53,7 @@ Partial Public Module RainbowAi
 
     Private Async Function RequestRelayTokensAsync(Route As String, Body As JObject, Token As CancellationToken) _
         As Task(Of RelayTokenBundle)
-        Dim OfficialUrl = ResolveRelayRoute(Route)
+        Dim EndpointUrl = ResolveRelayRoute(Route)
 
         Using Handler As New HttpClientHandler() With {
             .AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate,
@@ -69,7 +69,7 @@ Partial Public Module RainbowAi
                     ' linked 30-second limit also covers that read and still honours the caller's
                     ' token.
                     LinkedTokenSource.CancelAfter(TimeSpan.FromSeconds(30))
-                    Using Request As New HttpRequestMessage(HttpMethod.Post, OfficialUrl)
+                    Using Request As New HttpRequestMessage(HttpMethod.Post, EndpointUrl)
                         Request.Headers.TryAddWithoutValidation("Idempotency-Key", Guid.NewGuid().ToString("D"))
                         Request.Content = New StringContent(Body.ToString(None), Encoding.UTF8, "application/json")
                         ' ResponseHeadersRead leaves the body unread so the size limit applies

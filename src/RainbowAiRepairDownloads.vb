@@ -205,7 +205,7 @@ Partial Public Module RainbowAi
                     ' This is a line scan, not a TOML parser. StringKind holds the open multi-line
                     ' delimiter so that lines inside a multi-line string are never read as table
                     ' headers or modId keys.
-                    Dim InModTable = False, ModTableHasId = False, ModTableHasModId = False, StringKind As String = Nothing
+                    Dim InModTable = False, AnyModTableHasModId = False, ModTableHasModId = False, StringKind As String = Nothing
                     For Each Raw In ReadRepairMetadata(Entry).Split({vbCrLf, vbLf}, StringSplitOptions.None)
                         If StringKind IsNot Nothing Then
                             If FindTomlStringEnd(Raw, StringKind, 0) >= 0 Then StringKind = Nothing
@@ -233,7 +233,7 @@ Partial Public Module RainbowAi
                             If ModIdMatch.Success Then
                                 If ModTableHasModId Then Throw New InvalidDataException("Mod 表包含重复标识字段。")
                                 AddModId(ModIdMatch.Groups(1).Value)
-                                ModTableHasId = True
+                                AnyModTableHasModId = True
                                 ModTableHasModId = True
                             ElseIf System.Text.RegularExpressions.Regex.IsMatch(Raw, "^\s*modId\s*=") Then
                                 Throw New InvalidDataException("Mod 标识使用了无法核验的表达式。")
@@ -243,7 +243,7 @@ Partial Public Module RainbowAi
                     If StringKind IsNot Nothing OrElse (InModTable AndAlso Not ModTableHasModId) Then Throw New InvalidDataException("Mod 元数据不完整。")
                     ' Checked per TOML file, so a present mods.toml with no [[mods]] table fails
                     ' even if other metadata gave IDs.
-                    If Not ModTableHasId Then Throw New InvalidDataException("Forge / NeoForge 元数据缺少可核验的 Mod 标识。")
+                    If Not AnyModTableHasModId Then Throw New InvalidDataException("Forge / NeoForge 元数据缺少可核验的 Mod 标识。")
                 Next
                 Dim LegacyEntry = Archive.GetEntry("mcmod.info")
                 If LegacyEntry IsNot Nothing Then

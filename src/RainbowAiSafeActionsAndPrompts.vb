@@ -13,10 +13,10 @@ Partial Public Module RainbowAi
     ''' </summary>
     Private Function ApplySafeCrashActionsCoreGuarded(Actions As IEnumerable(Of AiProposedAction), Version As McInstance, Root As String, Token As CancellationToken, TargetProcessExited As Func(Of Boolean)) As AiExecutionResult
         Dim Result As New AiExecutionResult()
-        Dim DeprecatedBackupRoot As String = Path.Combine(Root, ".rainbow-ai-backups")
+        Dim SharedBackupRoot As String = Path.Combine(Root, ".rainbow-ai-backups")
         ' The millisecond timestamp plus eight hex characters of a GUID keeps two runs started in
         ' the same millisecond from sharing a backup folder.
-        Dim BackupWorkDir = Path.Combine(DeprecatedBackupRoot, Date.Now.ToString("yyyyMMdd-HHmmss-fff") & "-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Dim BackupWorkDir = Path.Combine(SharedBackupRoot, Date.Now.ToString("yyyyMMdd-HHmmss-fff") & "-" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Dim Applied As New JArray()
         Dim AppliedActions As New JArray()
         Dim MovedFiles As New List(Of KeyValuePair(Of String, String))
@@ -59,11 +59,11 @@ Partial Public Module RainbowAi
                     Result.Details.Add("已拒绝非白名单修复操作：" & ActionType)
                     Continue For
                 End If
-                Dim ModRoot As String = Root
+                Dim AllowedRoot As String = Root
                 If ActionType = "reset_config" Then
                     ' Targets under defaultconfigs\ (any case) are confined to that folder. Every
                     ' other reset_config target must resolve inside config.
-                    ModRoot = If(Target.StartsWith("defaultconfigs\", StringComparison.OrdinalIgnoreCase),
+                    AllowedRoot = If(Target.StartsWith("defaultconfigs\", StringComparison.OrdinalIgnoreCase),
                         EnsureTrailingSeparator(Path.Combine(Root, "defaultconfigs")),
                         EnsureTrailingSeparator(Path.Combine(Root, "config")))
                     Dim AllowedExtensions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
@@ -76,7 +76,7 @@ Partial Public Module RainbowAi
                 Else
                     ' The trailing separator makes the prefix check reject sibling folders whose
                     ' names merely start with "mods".
-                    ModRoot = EnsureTrailingSeparator(Path.Combine(Root, "mods"))
+                    AllowedRoot = EnsureTrailingSeparator(Path.Combine(Root, "mods"))
                     Dim Extension As String = Path.GetExtension(Target).ToLowerInvariant()
                     If Extension <> ".jar" AndAlso Extension <> ".litemod" AndAlso Extension <> ".disabled" Then
                         Result.Details.Add("已拒绝非 Mod 文件：" & Action.Target)
@@ -86,7 +86,7 @@ Partial Public Module RainbowAi
                 ' GetFullPath resolves ".." segments, so the containment check below runs on the
                 ' real destination.
                 Dim SourcePath As String = Path.GetFullPath(Path.Combine(Root, Target))
-                If Not SourcePath.StartsWith(ModRoot, StringComparison.OrdinalIgnoreCase) Then
+                If Not SourcePath.StartsWith(AllowedRoot, StringComparison.OrdinalIgnoreCase) Then
                     Result.Details.Add("已拒绝越界路径：" & Action.Target)
                     Continue For
                 End If
@@ -97,7 +97,7 @@ Partial Public Module RainbowAi
                 ' This runs after the existence check, so only present files reach it. A link
                 ' anywhere between the root and the file would let the move touch data outside the
                 ' instance.
-                If HasReparsePointInPath(ModRoot, SourcePath) Then
+                If HasReparsePointInPath(AllowedRoot, SourcePath) Then
                     Result.Details.Add("已拒绝符号链接或目录联接目标：" & Target)
                     Continue For
                 End If
@@ -107,7 +107,7 @@ Partial Public Module RainbowAi
                 Dim BackupRoot = EnsureTrailingSeparator(Path.GetFullPath(BackupWorkDir))
                 ' The link check starts at the shared backup root, not just this run's folder, so
                 ' links above the run folder are caught too.
-                If Not BackupPath.StartsWith(BackupRoot, StringComparison.OrdinalIgnoreCase) OrElse HasReparsePointInPath(DeprecatedBackupRoot, BackupPath) Then
+                If Not BackupPath.StartsWith(BackupRoot, StringComparison.OrdinalIgnoreCase) OrElse HasReparsePointInPath(SharedBackupRoot, BackupPath) Then
                     Result.Details.Add("已拒绝异常备份路径：" & Action.Target)
                     Continue For
                 End If
