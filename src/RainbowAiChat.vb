@@ -32,7 +32,7 @@ Partial Public Module RainbowAi
                 End If
                 ' Only the last 8 entries are kept. With 11 entries, 3 are skipped, and Max stops
                 ' a negative skip below 8.
-                For Each Item In ChatHistory.Skip(Math.Max(0, ChatHistory.Count - 8))
+                For Each Item In ChatHistory.Skip(Math.Max(0, ChatHistory.Count - MaxChatHistoryItems))
                     History.AppendLine(Item.Key & "：" & Item.Value)
                 Next
             End SyncLock

@@ -224,7 +224,7 @@ Partial Public Module RainbowAi
             '另一请求已成功续签时复用新访问令牌，避免同一未授权响应触发多次刷新。
             If Not String.IsNullOrWhiteSpace(RelayAccessToken) AndAlso
                Not String.Equals(RelayAccessToken, RejectedToken, StringComparison.Ordinal) AndAlso
-               RelayAccessExpiresAtUtc > DateTimeOffset.UtcNow.AddSeconds(60) Then
+               RelayAccessExpiresAtUtc > DateTimeOffset.UtcNow.AddSeconds(RelayAccessRefreshSkewSeconds) Then
                 Return RelayAccessToken
             End If
             ' Clearing the cached token and expiry makes the core call renew instead of returning

@@ -15,7 +15,7 @@ Partial Public Module RainbowAi
         ' cannot expire during the request that uses it.
         If Not ForceRefresh AndAlso
            Not String.IsNullOrWhiteSpace(RelayAccessToken) AndAlso
-           RelayAccessExpiresAtUtc > DateTimeOffset.UtcNow.AddSeconds(60) Then
+           RelayAccessExpiresAtUtc > DateTimeOffset.UtcNow.AddSeconds(RelayAccessRefreshSkewSeconds) Then
             Return RelayAccessToken
         End If
 

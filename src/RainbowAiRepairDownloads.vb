@@ -331,7 +331,7 @@ Partial Public Module RainbowAi
     Private Sub TrimChatHistory()
         ' Only the last 8 entries are kept. A turn adds 2 or 3 entries, so this holds about three
         ' turns.
-        Do While ChatHistory.Count > 8
+        Do While ChatHistory.Count > MaxChatHistoryItems
             ChatHistory.RemoveAt(0)
         Loop
         ' Observation entries are trimmed from newest to oldest against one shared budget. For
