@@ -100,7 +100,7 @@ Partial Public Module RainbowAi
                                 ' skipped.
                                 If String.IsNullOrWhiteSpace(Line) OrElse Not Line.StartsWith("data:", StringComparison.OrdinalIgnoreCase) Then Continue Do
                                 ParsedContentChunks += 1
-                                If ParsedContentChunks > MaxToolObservationHistoryChars Then Throw New InvalidDataException("彩虹之城 AI 流式数据事件过多。")
+                                If ParsedContentChunks > 20000 Then Throw New InvalidDataException("彩虹之城 AI 流式数据事件过多。")
                                 Dim Data = Line.Substring(5).Trim()
                                 If Data.Length > 512 * 1024 Then Throw New InvalidDataException("彩虹之城 AI 单个流式数据片段超过安全上限。")
                                 If Data = "[DONE]" Then SawDone = True : Exit Do
