@@ -593,8 +593,7 @@ Partial Public Module RainbowAi
 
         ' Without downloads, proposed actions are kept only if their target is in the inventory
         ' and they count as repairs.
-        Return CType(FilterCrashActionsForInventory(Actions, AllowedTargets),
-            IEnumerable(Of AiProposedAction)).
+        Return FilterCrashActionsForInventory(Actions, AllowedTargets).
             Where(Function(Action) RepairBacklog.IsRepair(Action, MissingDependency)).ToList()
     End Function
 

@@ -231,8 +231,7 @@ Partial Public Module RainbowAi
         End Try
         Try
             ' A second pass with the login name, in case it differs from the login result's name.
-            Dim PlayerName = McLoginName()
-            SanitizedText = RedactKnownPlayerName(SanitizedText, PlayerName)
+            SanitizedText = RedactKnownPlayerName(SanitizedText, McLoginName())
         Catch
         End Try
         SanitizedText = Regex.Replace(SanitizedText, "(?im)((?<![A-Z0-9_-])(?:proxy-)?authorization\s*[:=]\s*)[^\r\n]+", "$1<redacted>")

@@ -161,8 +161,7 @@ Partial Public Module RainbowAi
             Token.ThrowIfCancellationRequested()
             ' Reparse-point jars are neither fingerprinted nor hashed.
             If HasReparsePointInPath(Root, ModFile) Then Continue For
-            Dim ModInfo = New LocalResourceFile(ModFile)
-            Fingerprints.Add(ModInfo.CurseForgeHash)
+            Fingerprints.Add(New LocalResourceFile(ModFile).CurseForgeHash)
             ' Local SHA-1 values are lowercase hex. The case-insensitive comparer lets API hashes
             ' in any case match.
             HashToPath(ComputeRepairHash(ModFile, 40)) = ModFile
