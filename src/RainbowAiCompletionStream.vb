@@ -31,7 +31,7 @@ Partial Public Module RainbowAi
         Client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("text/event-stream"))
         Client.DefaultRequestHeaders.UserAgent.ParseAdd("RainbowCity-PCL/1.0")
         Client.DefaultRequestHeaders.TryAddWithoutValidation("X-Rainbow-Launcher-Version", RelayClientVersion)
-        Using _stream = Token.Register(AddressOf Client.CancelPendingRequests)
+        Using RequestCancellation = Token.Register(AddressOf Client.CancelPendingRequests)
             Using Request As New HttpRequestMessage(HttpMethod.Post, Endpoint)
                 Request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", AccessToken)
                 Request.Headers.TryAddWithoutValidation("Idempotency-Key", IdempotencyKey)
@@ -70,11 +70,11 @@ Partial Public Module RainbowAi
                                     ' Disposing the stream aborts the pending read, which may not
                                     ' honour the token.
                                     Try : ContentStream.Dispose() : Catch : End Try
-                                    Dim FaultedReadTask As Task = ReadLineTask
+                                    Dim AbandonedReadTask As Task = ReadLineTask
                                     ' After the stream is disposed, the abandoned read task may
                                     ' fault. Reading its exception here keeps it from going
                                     ' unobserved.
-                                    FaultedReadTask.ContinueWith(Sub(FaultedTask)
+                                    AbandonedReadTask.ContinueWith(Sub(FaultedTask)
                                                                      Dim Ignored = FaultedTask.Exception
                                                                  End Sub, CancellationToken.None, TaskContinuationOptions.NotOnRanToCompletion Or TaskContinuationOptions.NotOnCanceled Or TaskContinuationOptions.ExecuteSynchronously, TaskScheduler.Default)
                                     If RequestTimer.Elapsed >= RequestLimit Then Throw New TimeoutException("彩虹之城 AI 请求超过 4 分钟安全上限。")
@@ -100,7 +100,7 @@ Partial Public Module RainbowAi
                                 ' skipped.
                                 If String.IsNullOrWhiteSpace(Line) OrElse Not Line.StartsWith("data:", StringComparison.OrdinalIgnoreCase) Then Continue Do
                                 ParsedContentChunks += 1
-                                If ParsedContentChunks > MaxToolObservationHistoryChars Then Throw New InvalidDataException("彩虹之城 AI 流式数据事件过多。")
+                                If ParsedContentChunks > 20000 Then Throw New InvalidDataException("彩虹之城 AI 流式数据事件过多。")
                                 Dim Data = Line.Substring(5).Trim()
                                 If Data.Length > 512 * 1024 Then Throw New InvalidDataException("彩虹之城 AI 单个流式数据片段超过安全上限。")
                                 If Data = "[DONE]" Then SawDone = True : Exit Do
