@@ -4,7 +4,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Media
 Imports MeloongCore
-Imports MeloongCore.Wpf
 
 ''' <summary>
 ''' This page lists one instance's schematic library and edits an in-memory copy of one opened file.

@@ -11,7 +11,6 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Runtime.InteropServices
 Imports MeloongCore
-Imports ThrottleDebounce
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports System.Threading.Tasks

@@ -8,7 +8,6 @@ Imports System.Windows
 Imports System.Windows.Media.Animation
 Imports MeloongCore
 Imports Newtonsoft.Json.Linq
-Imports PCL.MsCompat
 Imports PCLCS
 
 Partial Public Module RainbowAi
