@@ -17,7 +17,7 @@ Partial Public Module RainbowAi
 
         Dim Handler As HttpClientHandler = Nothing
         Try
-        ' Redirects are not followed. A 3xx reply is not a success status, so it throws at 40.
+        ' Redirects are not followed. A 3xx reply is not a success status, so it throws at the status check below.
         Handler = New HttpClientHandler() With {
             .AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate,
             .AllowAutoRedirect = False
@@ -57,7 +57,7 @@ Partial Public Module RainbowAi
                                 Using TimeoutSource = CancellationTokenSource.CreateLinkedTokenSource(Token)
                                     ' The idle wait is the smaller of 45 seconds and the remaining
                                     ' budget. For example, with 20 seconds left it waits 20
-                                    ' seconds, so the overall limit is reported at 67.
+                                    ' seconds, so the overall limit is reported when that wait runs out.
                                     Dim TimeoutTask = Task.Delay(If(RemainingTime < TimeSpan.FromSeconds(45), RemainingTime, TimeSpan.FromSeconds(45)), TimeoutSource.Token)
                                     CompletedTask = Await Task.WhenAny(ReadLineTask, TimeoutTask).ConfigureAwait(False)
                                     ' Cancels the pending delay so it does not keep running after
